@@ -1,0 +1,374 @@
+Imports System.Data.OleDb
+Imports PmsGstValidationDll.mdlCommon
+
+Partial Module pmsMdlGSTReports
+
+    Private Sub MRV_EINVOICINGREPORT(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDbConnection, bill_no As String, dtMn As DataTable, Optional useCusParty As Boolean = True, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False, Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional pflag As Boolean = False, Optional prjnm As String = "PMS")
+
+        On Error Resume Next
+        Dim dtexcel As New DataTable
+        Dim drexcel As DataRow
+        Dim partyStart As Integer, partyType As Integer, partyCount As Integer, invoiceCount As Integer, recipientCount As Integer
+        Dim i As Integer
+        Dim taxSql As String, eInvSql As String
+        Dim PPARTYSTR As String, PSTATESTR As String, PPLACESTR As String, PPARTYCODE As String, PSTATECODE As String, PPLACECODE As String, mEmpty_GSTIN_Invoices As String
+        Dim Whr1 As String, Whr2 As String, vtypecondition As String, vtypev As String, casewhentaxIgst As String, casewhentaxigsteinv As String, casewhentaxAssVal As String, casewhentax As String
+        Dim tmstrg As String, tmstrg1 As String, tmstrg2 As String, tmstrg3 As String, adlcess As String
+        Dim mtstrg As String, Onamtsql As String, tstrg As String, mtstrg1 As String, tmstrx1 As String
+        Dim tmstrx2 As String, tmstrx As String, tmstrx3 As String, SStrgCESS As String, tcsstrg As String, NSStrgADLCESS As String
+        Dim Wlcode As Long
+        Dim Cgstsql As String, Sgstsql As String, Igstsql As String, Cesssql As String, Cessnonadvaloremsql As String
+        Dim ck As New DataTable
+        Dim dbInvAmt As Double = 0.0
+        Dim dbAssVal As Double = 0.0
+        Dim dblTotCessAmt As Double = 0.0
+        Dim drr As DataRow()
+        Dim dtp As New DataTable
+        Dim dtp1 As New DataTable
+        Dim dtp2 As New DataTable
+        Dim dtp3 As New DataTable
+
+        'tables with the tax plans, tax structures and parties
+        dtp = pmsFillTable("Select * from taxplan", asCon)
+        dtp1 = pmsFillTable("select * from taxplanstructure", asCon)
+        dtp2 = pmsFillTable("select * from Party", asCon)
+        'table to get the company's details like name, address, state code, city etc
+        Dim dbComp2 As DataTable = pmsFillTable("select Company.name,Company.address1,Company.address2,Company.city,Company.pincode,Company.statecode as STCODE,statemaster.statename from Company left join statemaster on company.statecode=statemaster.statecode", asCon)
+        Dim STCCode As Object = 0
+        Dim CBnm As Object = ""
+        Dim CAddr1 As Object = ""
+        Dim CAddr2 As Object = ""
+        Dim CCity As Object = ""
+        Dim CPcode As Object = ""
+        Dim CStateName As Object = ""
+
+        STCCode = dbComp2.Rows(0).Item("STCODE")
+        CBnm = "'" & dbComp2.Rows(0).Item("name") & "'"
+        CAddr1 = "'" & dbComp2.Rows(0).Item("address1") & "'"
+        CAddr2 = "'" & dbComp2.Rows(0).Item("address2") & "'"
+        CCity = "'" & dbComp2.Rows(0).Item("city") & "'"
+        CPcode = "'" & dbComp2.Rows(0).Item("pincode") & "'"
+        CStateName = "'" & dbComp2.Rows(0).Item("StateName") & "'"
+
+        'setting from and to date value in local variable
+        FromDate = P_Dt1
+        ToDate = P_Dt2
+
+        partyStart = 1
+        PPARTYSTR = ""
+        PSTATESTR = ""
+
+        partyCount = 0
+        partyType = 0
+
+        PPLACESTR = ""
+        PPARTYCODE = ""
+        PSTATECODE = ""
+        PPLACECODE = ""
+        mEmpty_GSTIN_Invoices = ""
+
+        If useCusParty Then
+            If UCase(prjnm) = "PMS" Or UCase(prjnm) = "TMS" Then
+                partyStart = 1
+            ElseIf UCase(prjnm) = "HMS" Then
+                partyType = 7
+            End If
+        End If
+
+        Whr1 = "" : Whr2 = "" : vtypecondition = "" : vtypev = "" : casewhentaxIgst = "" : casewhentaxigsteinv = "" : casewhentaxAssVal = "" : casewhentax = ""
+
+        If ExNilAll = True Then Whr1 = " or product.gstProdCategory=3 or product.gstProdCategory=2 "
+        If ExNilHsn = True Then
+            Whr1 = "" : Whr2 = "" : vtypecondition = "" : vtypev = "" : casewhentaxIgst = "" : casewhentaxigsteinv = "" : casewhentaxAssVal = "" : casewhentax = ""
+        End If
+        If ExAll = True Then Whr1 = " or product.gstProdCategory=3 "
+
+        If ExHsn = True Then
+            Whr1 = "" : Whr2 = "" : vtypecondition = "" : vtypev = "" : casewhentaxIgst = "" : casewhentaxigsteinv = "" : casewhentaxAssVal = "" : casewhentax = ""
+        End If
+        If NilAll = True Then Whr1 = " or product.gstProdCategory=2 "
+
+        If NilHsn = True Then
+            Whr1 = "" : Whr2 = "" : vtypecondition = "" : vtypev = "" : casewhentaxIgst = "" : casewhentaxigsteinv = "" : casewhentaxAssVal = "" : casewhentax = ""
+        End If
+        If NonGstAll = True Then Whr1 = " or product.gstProdCategory=4 "
+        If NonGstHsn = True Then
+            Whr1 = "" : Whr2 = "" : vtypecondition = "" : vtypev = "" : casewhentaxIgst = "" : casewhentaxigsteinv = "" : casewhentaxAssVal = "" : casewhentax = ""
+        End If
+        If NonOpt = True Then ' optional for empty as par requirement
+            Whr1 = "" : Whr2 = "" : vtypecondition = "" : vtypev = "" : casewhentaxIgst = "" : casewhentaxigsteinv = "" : casewhentaxAssVal = "" : casewhentax = ""
+        End If
+
+        If prjnm = "PMS" Then
+            tmstrg = "[CGST]"
+            tmstrg1 = "[SGST]"
+            tmstrg2 = "[IGST]"
+            tmstrg3 = "[CESS]"
+            adlcess = "[ADL CESS]"
+
+            'below is the query to know number of accounts for which GST percent is greater than 0, used to decide the amount condition
+            Dim IGSTCound As Long = 0
+            Dim Stcond As Long = 0
+            taxSql = "select pname,pcode,percent,gsttype from(" &
+                 "select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20)" & " order by pcode"
+
+            dtp3 = pmsFillTable(taxSql, asCon)
+            If dtp3.Rows.Count > 0 Then
+                drr = dtp3.Select("gsttype=2 and percent>0")
+                IGSTCound = drr.Length
+                drr = dtp3.Select("gsttype=0 and percent>0")
+                Stcond = drr.Length
+
+                'Preparing the string for tax amount condition i.e. iif(,,) in query
+                For i = 0 To dtp3.Rows.Count - 1
+                    tmstrx1 = dtp3.Rows(i).Item(0).ToString
+                    tmstrx1 = tmstrx1.Replace(".", "@").Replace(" ", "")
+                    Wlcode = CLng(Val(dtp3.Rows(i).Item(1).ToString))
+                    If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
+                        'SGST
+                        If dtp3.Rows(i).Item("gsttype") = 0 Then
+                            If tmstrx = "" Then
+                                tmstrx = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            Else
+                                tmstrx = tmstrx & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            End If
+                        End If
+                        'CGST
+                        If dtp3.Rows(i).Item("gsttype") = 2 Then
+                            If tmstrx2 = "" Then
+                                tmstrx2 = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            Else
+                                tmstrx2 = tmstrx2 & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            End If
+                        End If
+                        'IGST
+                        If dtp3.Rows(i).Item("gsttype") = 1 Then
+                            If tmstrx3 = "" Then
+                                tmstrx3 = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            Else
+                                tmstrx3 = tmstrx3 & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            End If
+                            If tcsstrg = "" Then
+                                tcsstrg = "val(iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "])))>0"
+                            Else
+                                tcsstrg = tcsstrg & " or val(iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "])))>0"
+                            End If
+                        End If
+                        'Cess
+                        If dtp3.Rows(i).Item("gsttype") = 4 Then
+                            If SStrgCESS = "" Then
+                                SStrgCESS = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            Else
+                                SStrgCESS = SStrgCESS & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            End If
+                        End If
+                        'Additional cess
+                        If dtp3.Rows(i).Item("gsttype") = 3 Then
+                            If NSStrgADLCESS = "" Then
+                                NSStrgADLCESS = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            Else
+                                NSStrgADLCESS = NSStrgADLCESS & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            End If
+                        End If
+                    End If
+
+                    mtstrg1 = "[ON AMT(T)]"
+                    'condition checking for amount to be used in query
+                    If mtstrg = "" Then
+                        tstrg = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "])is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                        If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
+                            If dtp3.Rows(i).Item("gsttype") = 2 Or dtp3.Rows(i).Item("gsttype") = 1 Or (IGSTCound = 0 And Stcond >= 1) Then
+                                'query for amount
+                                mtstrg = "iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                            Else
+                                If Val(dtp3.Rows(i).Item("gsttype").ToString) = 0 And Val(dtp3.Rows(i).Item("percent").ToString) = 0 Then
+                                    'query for amount
+                                    mtstrg = "iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                                End If
+                            End If
+                        Else
+                            'query for amount
+                            mtstrg = "iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                        End If
+                    Else
+                        tstrg = tstrg & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "])is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                        If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
+                            If dtp3.Rows(i).Item("gsttype") = 2 Or dtp3.Rows(i).Item("gsttype") = 1 Or (IGSTCound = 0 And Stcond >= 1) Then
+                                mtstrg = mtstrg & "+iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                            Else
+                                If Val(dtp3.Rows(i).Item("gsttype").ToString) = 0 And Val(dtp3.Rows(i).Item("percent").ToString) = 0 Then
+                                    mtstrg = mtstrg & "+iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                                End If
+                            End If
+                        Else
+                            mtstrg = mtstrg & "+iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                        End If
+                    End If
+                Next
+
+                taxSql = "select distinct taxplanstructure.StructureName,taxplanstructure.gsttype from taxplanstructure"
+                dtp3 = pmsFillTable(taxSql, asCon)
+                If dtp3.Rows.Count > 0 Then
+                    For i = 0 To dtp3.Rows.Count - 1
+                        If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
+                            If dtp3.Rows(i).Item("gsttype") = 0 Then
+                                tmstrg1 = dtp3.Rows(i).Item("StructureName").ToString
+                            End If
+                            If dtp3.Rows(i).Item("gsttype") = 2 Then
+                                tmstrg = dtp3.Rows(i).Item("StructureName").ToString
+                            End If
+                            If dtp3.Rows(i).Item("gsttype") = 1 Then
+                                tmstrg2 = dtp3.Rows(i).Item("StructureName").ToString
+                            End If
+                            If dtp3.Rows(i).Item("gsttype") = 4 Then
+                                tmstrg3 = dtp3.Rows(i).Item("StructureName").ToString
+                            End If
+                            If dtp3.Rows(i).Item("gsttype") = 3 Then
+                                adlcess = "[" & dtp3.Rows(i).Item("StructureName").ToString & "]"
+                            End If
+                        End If
+                    Next
+                End If
+
+                If tmstrx2 = "" Then
+                    tmstrx2 = "0 AS " & tmstrg
+                    Cgstsql = 0
+                Else
+                    tmstrx2 = "(" & tmstrx2 & ") AS " & tmstrg
+                    Cgstsql = "SUM(" & tmstrg & ")"
+                End If
+
+                If tmstrx = "" Then
+                    tmstrx = "0 AS " & tmstrg1
+                    Sgstsql = 0
+                Else
+                    tmstrx = "(" & tmstrx & ") AS " & tmstrg1
+                    Sgstsql = "SUM(" & tmstrg1 & ")"
+                End If
+
+                If tmstrx3 = "" Then
+                    tmstrx3 = "0 AS " & tmstrg2
+                    Igstsql = 0
+                Else
+                    tmstrx3 = "(" & tmstrx3 & ") AS " & tmstrg2
+                    Igstsql = "SUM(" & tmstrg2 & ")"
+                End If
+
+                If SStrgCESS = "" Then
+                    SStrgCESS = "0 AS " & tmstrg3
+                    Cesssql = 0
+                Else
+                    SStrgCESS = "(" & SStrgCESS & ") AS " & tmstrg3
+                    Cesssql = "SUM(" & tmstrg3 & ")"
+                End If
+
+                If NSStrgADLCESS = "" Then
+                    NSStrgADLCESS = "0 AS " & adlcess
+                    Cessnonadvaloremsql = 0
+                Else
+                    NSStrgADLCESS = "(" & NSStrgADLCESS & ") AS " & adlcess
+                    Cessnonadvaloremsql = "SUM(" & adlcess & ")"
+                End If
+
+                mtstrg = "(" & mtstrg & ") AS " & mtstrg1
+                Onamtsql = "SUM(" & mtstrg1 & ")"
+            End If
+
+            eInvSql = ""
+            eInvSql = "Select [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Invoice Number] as [Document Number *],Format([Invoice date],'dd/MM/yyyy') as [Document Date (DD/MM/YYYY) *],[Buyer GSTIN *] ,[Buyer Legal Name *],'' as [Buyer Trade Name ],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer State *],[Buyer Phone Number],[Buyer Email Id],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], [Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],SUM([Taxable Value5]) AS [Total Taxable value *],SUM([State/UT Tax5]) AS [Sgst Amt],SUM([Central Tax5]) AS [Cgst Amt],SUM([Integrated Tax5]) AS [Igst Amt],(SUM([Cess Amount5])+sum([Cess Non Adval Amount5])) AS [Cess Amt], SUM([State Cess Amt5]) AS [State Cess Amt],[Discount],[Other charges],[Round off], [Total Invoice value *],'' as [Shipping Bill No],'' as [Shipping Bill Dt],'' as [Port],'No' as [Supplier Refund],'' as [Foreign Currency],'' as [Country Code],0 as [Export Duty Amount],[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type],seriesname,csno , invdate from( Select [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer Email Id],[Buyer Phone Number],[Buyer State *],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], [Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],iif(afterbefore=2,sale.prodwisediscount,0) as[Discount],[Other charges],[Round off],bstno as [Buyer GSTIN *] ,PartyName as [Buyer Legal Name *],invno as [Invoice Number],Format(invdate,'dd/MM/yyyy') as [Invoice date], gross as [Total Invoice value *],STATECODE & ' - ' & StateName as [Place Of Supply],iif(mrsql4.GSTTYPE=0,2,mrsql4.GSTTYPE) as [Ratetype],mrsql4.taxwprcnt as [Rate5], iif(mrsql4.GSTTYPE=0 or mrsql4.GSTTYPE=1," & Onamtsql & ",0) as [Taxable Value5],iif(mrsql4.GSTTYPE=1," & Igstsql & ",0) as [Integrated Tax5], iif(mrsql4.GSTTYPE=2," & Cgstsql & ",0) as [Central Tax5], iif(mrsql4.GSTTYPE=0," & Sgstsql & ",0) as [State/UT Tax5], iif(mrsql4.GSTTYPE=4," & Cesssql & ",0) as [Cess Amount5],iif(mrsql4.GSTTYPE=3," & Cessnonadvaloremsql & ",0) AS [Cess Non Adval Amount5], 0 as [State Cess Amt5],[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type],seriesname,csno , invdate from(  Select distinct 'B2B' AS [Supply Type code *],'No' AS [Reverse Charge],'' AS [e-Comm GSTIN],iif((Party.STATECODE = '" & STCCode & "') AND (" & tcsstrg & "),'Yes','No') as [Igst On Intra],  " &
+                " 'Tax Invoice' as [Document Type *],iif(sale.STATECODESUPPLY is null or sale.STATECODESUPPLY ='',StateMaster.StateName,state2.StateName) as [Buyer POS *],party.address1 as [Buyer Addr1 *],party.address2 as [Buyer Addr2],party.city as [Buyer Location *],party.pincode as [Buyer Pin Code],party.email as [Buyer Email Id],party.phone1 as [Buyer Phone Number],StateMaster.StateName as [Buyer State *]," & CBnm & " as [Dispatch Name]," & CAddr1 & " as [Dispatch Addr1]," & CAddr2 & " as [Dispatch Addr2]," & CCity & " as [Dispatch Location]," & CPcode & " as [Dispatch Pin Code]," & CStateName & " as [Dispatch State], " &
+                " party.bstno as [Shipping GSTIN],party.pname as [Shipping Legal Name],'' as [Shipping Trade Name], " &
+                " IIf(sale.SUPDELIVERYISSAME = 1 OR ((sale.SUPDELIVERYISSAME IS NULL or sale.SUPDELIVERYISSAME=0) AND ((sale.ADDRESSOFDELIVERY IS NULL OR sale.ADDRESSOFDELIVERY='') AND (sale.PLACEOFDELIVERY IS NULL OR sale.PLACEOFDELIVERY='') AND (sale.DELIVERYSTATE IS NULL OR sale.DELIVERYSTATE='') AND (SALE.Deliverypincode is null or SALE.Deliverypincode=''))),party.address1,sale.ADDRESSOFDELIVERY) as [Shipping Addr1], " &
+                " iif(sale.SUPDELIVERYISSAME = 1 Or ((sale.SUPDELIVERYISSAME Is NULL Or sale.SUPDELIVERYISSAME=0) And ((sale.ADDRESSOFDELIVERY Is NULL Or sale.ADDRESSOFDELIVERY='') AND (sale.PLACEOFDELIVERY IS NULL OR sale.PLACEOFDELIVERY='') AND (sale.DELIVERYSTATE IS NULL OR sale.DELIVERYSTATE='') AND (SALE.Deliverypincode is null or SALE.Deliverypincode=''))),party.address2,'') as [Shipping Addr2], " &
+                " iif(sale.SUPDELIVERYISSAME = 1 OR ((sale.SUPDELIVERYISSAME IS NULL or sale.SUPDELIVERYISSAME=0) AND ((sale.ADDRESSOFDELIVERY IS NULL OR sale.ADDRESSOFDELIVERY='') AND (sale.PLACEOFDELIVERY IS NULL OR sale.PLACEOFDELIVERY='') AND (sale.DELIVERYSTATE IS NULL OR sale.DELIVERYSTATE='') AND (SALE.Deliverypincode is null or SALE.Deliverypincode=''))),party.City,sale.PLACEOFDELIVERY) as [Shipping Location], " &
+                " iif(sale.SUPDELIVERYISSAME = 1 Or ((sale.SUPDELIVERYISSAME Is NULL Or sale.SUPDELIVERYISSAME=0) And ((sale.ADDRESSOFDELIVERY Is NULL Or sale.ADDRESSOFDELIVERY='') AND (sale.PLACEOFDELIVERY IS NULL OR sale.PLACEOFDELIVERY='') AND (sale.DELIVERYSTATE IS NULL OR sale.DELIVERYSTATE='') AND (SALE.Deliverypincode is null or SALE.Deliverypincode=''))),party.pincode,SALE.Deliverypincode) as [Shipping Pin Code],  " &
+                " iif(sale.SUPDELIVERYISSAME = 1 OR ((sale.SUPDELIVERYISSAME IS NULL or sale.SUPDELIVERYISSAME=0) AND ((sale.ADDRESSOFDELIVERY IS NULL OR sale.ADDRESSOFDELIVERY='') AND (sale.PLACEOFDELIVERY IS NULL OR sale.PLACEOFDELIVERY='') AND (sale.DELIVERYSTATE IS NULL OR sale.DELIVERYSTATE='') AND (SALE.Deliverypincode is null or SALE.Deliverypincode=''))),StateMaster.StateName,state1.StateName) as [Shipping State], " &
+                " sale.prodwisediscount,(sale.frieght+sale.Otheradj) as [Other charges],sale.roundedoff as [Round off],'S' as doctype,sale.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE,StateMaster.StateName, sale.gross,product.pno1 as ProductCode,  product.pname as ProductName,SALEDETAIL.TAXPER , " &
+                " sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno,saledetail.quantity," & mtstrg & "," & tmstrx2 & "," & tmstrx & "," & tmstrx3 & "," & SStrgCESS & "," & NSStrgADLCESS & ",TransportMaster.transId AS [Trans ID],sale.transport as [Trans Name],IIF(sale.TransModeNo=1,'Road',IIF(sale.TransModeNo=2,'Rail',IIF(sale.TransModeNo=3,'Air',IIF(sale.TransModeNo=4,'Ship','')))) AS [Trans Mode],sale.PartyDistanceInKM as [Distance],sale.lrno as [Trans Doc No],sale.lrdate as [Trans Doc Date],sale.VehicleNo as [Vehicle No],iif(sale.lrno is null or sale.lrno='','','Regular') as [Vehicle Type] from (((((((" &
+                " sale left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
+                " left JOIN SALEDETAIL ON (SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos))) " &
+                " left join product on Saledetail.pno1=product.pno1)LEFT JOIN TransportMaster on ltrim(rtrim(sale.Transport))=ltrim(rtrim(TransportMaster.Transportname)))LEFT JOIN statemaster as state1 on sale.DELIVERYSTATE=state1.statecode)LEFT JOIN statemaster as state2 on sale.STATECODESUPPLY=state2.statecode where party.bstno <>'' and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and saledetail.quantity > 0  and sale.invno in (" & bill_no & ") " &
+                " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE,  StateMaster.StateName, sale.gross,product.pno1, " &
+                " Product.pname ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " &
+                " saledetail.quantity ,  saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet,sale.PLACEOFSUPPLY,party.PLACEOFSUPPLY,party.address1,party.address2,party.city,party.pincode,party.email,party.phone1,sale.prodwisediscount,sale.frieght,sale.Otheradj,sale.roundedoff,TransportMaster.transId,sale.transport,sale.TransModeNo,sale.PartyDistanceInKM ,sale.lrno ,sale.lrdate,sale.VehicleNo,sale.SUPDELIVERYISSAME,sale.ADDRESSOFDELIVERY,sale.PLACEOFDELIVERY,state1.StateName,state2.StateName,sale.STATECODESUPPLY,sale.DELIVERYSTATE,sale.Deliverypincode ) as mrsql3 " &
+                " left join (select taxname,afterbefore,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt,GSTTYPE from ( " &
+                " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2 or taxplanstructure.GSTTYPE=4),taxplan.percent,iif(taxplanstructure.GSTTYPE=3,taxplan.TAXINQTY,taxplan.percent)) as txpercnt  ,party.pname as tx, " &
+                " taxplanstructure.GSTTYPE,taxplan.afterbefore from ( taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby) " &
+                " group by taxname,GSTTYPE,afterbefore) as mrsql4 on mrsql3.taxper=mrsql4.taxname group by [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer Email Id],[Buyer Phone Number],[Buyer State *],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], " &
+                "[Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],afterbefore,sale.prodwisediscount,[Other charges],[Round off],bstno ,  PartyName,invdate,invno, STATECODE,SEZTYPE,  StateName, gross,mrsql4.taxwprcnt,mrsql4.GSTTYPE,seriesname,csno,[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type] order by invdate,seriesname,csno,mrsql4.taxwprcnt) " &
+                "GROUP BY [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer Email Id],[Buyer Phone Number],[Buyer State *],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], " &
+                "[Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],[Discount],[Other charges],[Round off],[Buyer GSTIN *] ,[Buyer Legal Name *],[Invoice Number],[Invoice date], [Total Invoice value *],seriesname,csno ,invdate,[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type] order by invdate,seriesname,csno "
+        End If
+
+        'fill data to the e-invoice table
+        dtexcel.Clear()
+        dtexcel.Columns.Clear()
+        dtexcel.Dispose()
+        dtexcel = New DataTable
+        dtexcel = pmsFillTable(eInvSql, asCon)
+
+        'remove seriesname, csno and invdate which are used only for ordering
+        dtexcel.Columns.RemoveAt(dtexcel.Columns.Count - 1)
+        dtexcel.Columns.RemoveAt(dtexcel.Columns.Count - 1)
+        dtexcel.Columns.RemoveAt(dtexcel.Columns.Count - 1)
+
+        For Each dr As DataRow In dtexcel.Rows
+            For Each dc As DataColumn In dtexcel.Columns
+                If dc.DataType Is GetType(String) AndAlso IsDBNull(dr(dc)) Then
+                    dr(dc) = String.Empty
+                ElseIf dc.DataType Is GetType(Double) AndAlso IsDBNull(dr(dc)) Then
+                    dr(dc) = 0
+                End If
+            Next
+        Next
+
+        dtexcel.TableName = "eInvoice Detail"
+        'add the table into DataSet gsthsn
+        gsthsn.Tables.Add(dtexcel)
+
+        If pflag = True Then
+            drexcel = dtMain.NewRow
+            dtMain.Rows.Add(drexcel)
+
+            dtexcel.Dispose()
+            dtexcel = New DataTable
+            If gsthsn.Tables.Contains("eInvoice Detail") = True Then
+                dtexcel = gsthsn.Tables("eInvoice Detail")
+                For ctr2 As Integer = 0 To dtexcel.Rows.Count - 1
+                    For ctr3 As Integer = 0 To dtexcel.Columns.Count - 1
+                        drexcel = dtMain.NewRow
+                        dtMain.Rows.Add(drexcel)
+                        dtMain.Rows(ctr2 + 3).Item(ctr3) = dtexcel.Rows(ctr2).Item(ctr3)
+
+                        If ctr3 = 4 Or ctr3 = 11 Or ctr3 = 12 Then
+                            dtMain.Rows(ctr2 + 3).Item(ctr3) = Format(Val(dtMain.Rows(ctr2 + 3).Item(ctr3).ToString), "########0.00")
+                        End If
+                    Next
+                Next
+            End If
+            'dtexcel Group by used for count of distinct rows
+            ck = dtexcel.DefaultView.ToTable(True, "GSTIN/UIN of Recipient")
+            recipientCount = ck.Rows.Count
+            ck.Dispose()
+            ck = New DataTable
+
+            ck = dtexcel.DefaultView.ToTable(True, "Invoice Number")
+            invoiceCount = ck.Rows.Count
+            ck.Dispose()
+            ck = New DataTable
+
+            ck = dtexcel.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
+            dbInvAmt = Val(ck.Compute("sum([Invoice Value])", "").ToString)
+            dbAssVal = Val(dtexcel.Compute("sum([Taxable Value])", "").ToString)
+            dblTotCessAmt = Val(dtexcel.Compute("sum([Cess Amount])", "").ToString)
+
+            dtMain.Rows(1).Item(0) = recipientCount
+            dtMain.Rows(1).Item(2) = invoiceCount
+            dtMain.Rows(1).Item(4) = Format(dbInvAmt, "########0.00")
+            dtMain.Rows(1).Item(11) = Format(dbAssVal, "########0.00")
+            dtMain.Rows(1).Item(12) = Format(dblTotCessAmt, "########0.00")
+        End If
+
+    End Sub
+
+End Module
