@@ -417,7 +417,7 @@ Public Class frmLoginGstApi
             Return result
         End If
 
-        Dim servers As String() = {"https://einvapi.charteredinfo.com", "https://einvapimum1.charteredinfo.com", "https://einvapidel2.charteredinfo.com"}
+        Dim servers As String() = clsMainM.TaxProServers
         Dim lastError As String = "TaxPro servers did not respond."
         ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
 

@@ -8,7 +8,6 @@ Imports System.Data.SqlClient
 Imports System.Windows.Forms.NativeWindow
 Imports System.Web.Script.Serialization
 Imports Newtonsoft.Json
-Imports System.Security.Cryptography.CAPI
 Imports System.Security.Cryptography
 Imports System.Web
 Imports System.Web.UI

@@ -38,7 +38,7 @@ Partial Module pmsMdlGSTReports
     ''' Results reach the caller through returnData rather than the return value. The value returned
     ''' is "" on the full path, 0 on the exception paths and Nothing on the message exits.
     ''' </summary>
-    Public Function MRV_FormBEInvoiceSystem_20042021(frm1, dg As DataGridView, lbl As Label, ByVal FromDate As Date, ByVal ToDate As Date, Optional ByVal defval As Integer = 1, Optional ByVal prjname As String = "PMS", Optional ByVal invType As String = "Sale")
+    Public Function MRV_FormBEInvoiceSystem_20042021(frm1 As Object, dg As DataGridView, lbl As Label, ByVal FromDate As Date, ByVal ToDate As Date, Optional ByVal defval As Integer = 1, Optional ByVal prjname As String = "PMS", Optional ByVal invType As String = "Sale")
         ' With On Error Resume Next a failing statement is skipped, so a failed query leaves its
         ' table empty and the checks below see no rows.
         On Error Resume Next
@@ -212,7 +212,7 @@ Partial Module pmsMdlGSTReports
     Optional ByVal ConnectionString As String = "",
     Optional ByVal wbkname As String = "GST_VALIDATION",
     Optional ByVal RPTTYPE As Integer = 1,
-    Optional ByVal frm2 = Nothing,
+    Optional ByVal frm2 As Object = Nothing,
     Optional ByVal EINVCETYPE As Boolean = False,
     Optional ByVal bill_no As String = "",
     Optional ByVal dtMn As DataTable = Nothing, Optional ByVal invType As String = "Sale")

@@ -1,0 +1,27 @@
+Public Class GstinTests
+    <Fact>
+    Public Sub VerifyGSTNo_AcceptsAValidGstinAndRejectsBrokenOnes()
+        Assert.True(CommonMod.VerifyGSTNo("27AAPFU0939F1ZV"))
+        Assert.False(CommonMod.VerifyGSTNo("27AAPFU0939F1ZA"))
+        Assert.False(CommonMod.VerifyGSTNo("27AAPFU0939F1Z"))
+        Assert.False(CommonMod.VerifyGSTNo(""))
+    End Sub
+
+    <Fact>
+    Public Sub VerifyGSTNo_RejectsALowercaseCheckCharacter()
+        Assert.Equal("V"c, CommonMod.GenerateCheckSum("27AAPFU0939F1Z"))
+        Assert.False(CommonMod.VerifyGSTNo("27AAPFU0939F1Zv"))
+    End Sub
+
+    <Fact>
+    Public Sub MdiMain_OpensAndItsButtonRunsTheCheckAgain()
+        Using form As New mdiMain
+            form.Show()
+            Application.DoEvents()
+            Dim button As Button = form.Controls.OfType(Of Button)().Single(Function(b) b.Name = "Button1")
+            button.PerformClick()
+            Assert.Equal("Validateion", form.Text)
+            Assert.True(form.Visible)
+        End Using
+    End Sub
+End Class
