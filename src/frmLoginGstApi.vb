@@ -28,6 +28,7 @@ Public Class frmLoginGstApi
             Exit Sub
         End If
         fnLoadeGridItem()
+        If IsEWayMode() Then LoadEWaySetting() : Exit Sub
         dtSetting = New DataTable
         Try
             Dim apiurlgetInfo As String = clsMainM.apiUrl + "/api/GetData/" + clsMainM.RegistrationNo
@@ -501,6 +502,7 @@ Public Class frmLoginGstApi
     End Function
 
     Private Sub btnSaveLoginDetails_Click(sender As Object, e As EventArgs) Handles btnSaveLoginDetails.Click
+        If IsEWayMode() Then SaveEWaySetting() : Exit Sub
         If txtPassword.Text <> txtRePassword.Text Then
             MsgBox("Password and Re-Password is Not Match.")
             txtRePassword.Text = ""
