@@ -1,4 +1,3 @@
-Imports System.Data.OleDb
 Imports PmsGstValidationDll.mdlCommon
 
 Partial Module pmsMdlGSTReports

@@ -217,8 +217,8 @@ Partial Module pmsMdlGSTReports
     Optional ByVal bill_no As String = "",
     Optional ByVal dtMn As DataTable = Nothing, Optional ByVal invType As String = "Sale")
         On Error Resume Next
-        Dim cn As New System.Data.OleDb.OleDbConnection
-        Dim cn2 As New System.Data.OleDb.OleDbConnection
+        Dim cn As New OleDb.OleDbConnection
+        Dim cn2 As New OleDb.OleDbConnection
         ' cn2 is opened only when no connection string is given; cn is always opened.
         If ConnectionString = "" Then
             pmsOpenConnection(cn2)
