@@ -1,3 +1,5 @@
+' The library keeps the database, the operator and the bill in shared module fields, and its forms
+' share one UI: the tests run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

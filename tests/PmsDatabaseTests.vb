@@ -57,18 +57,9 @@ Public Class PmsDatabaseTests
 
     <Fact>
     Public Sub EInvoiceCheck_WithNoBill_SaysNoTransactionFound()
-        Dim shown As String = ""
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) TypeOf f IsNot frmGSTNew).ToList()
-                                       ' Mono's MessageBoxForm draws its text, kept in the field msgbox_text.
-                                       shown &= CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(box))
-                                       box.Close()
-                                   Next
-                               End Sub
-        timer.Start()
-        Using form As frmGSTNew = Check("")
-            timer.Stop()
+        Dim form As frmGSTNew = Nothing
+        Dim shown As List(Of String) = Dialogs.Answer(Sub() form = Check(""))
+        Using form
             Assert.Contains("No Transaction Found, For Current Date Period. Exiting!!", shown)
             Assert.Equal("", clsMainM.returnData)
         End Using

@@ -1,9 +1,5 @@
 Imports Mono.Data.Sqlite
 
-' The library keeps the database, the operator and the bill in shared module fields, and its forms
-' share one UI: the tests run one at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' A fresh PMS database for a test: a new SQLite file in the temp folder made from src/schema.sql,
 ''' the test data of tests/pms-data.sql (its top comment tells what each row is for) and any further
