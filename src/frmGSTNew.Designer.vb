@@ -69,7 +69,6 @@ Partial Class frmGSTNew
         'dg
         '
         Me.dg.AllowUserToDeleteRows = False
-        Me.dg.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.AllCells
         Me.dg.Dock = System.Windows.Forms.DockStyle.Fill
         Me.dg.Location = New System.Drawing.Point(0, 24)
         Me.dg.Name = "dg"
