@@ -1,36 +1,4 @@
 Public Class FormBExportTests
-    ''' <summary>
-    ''' Answers the next message box with the given button (a Timer started before the call finds the
-    ''' open box) and keeps its text.
-    ''' </summary>
-    Private Shared Function AnswerNextMessageBox(answer As String, texts As List(Of String)) As Timer
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick,
-            Sub()
-                For Each box As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                    If Not box.Modal Then Continue For
-                    timer.Stop()
-                    Dim all As New Queue(Of Control)(box.Controls.Cast(Of Control)())
-                    texts.Add(box.Text)
-                    ' Mono's message box draws its message itself and keeps it in a field.
-                    For Each f In box.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Where(Function(x) x.FieldType Is GetType(String))
-                        texts.Add(CStr(f.GetValue(box)))
-                    Next
-                    Do While all.Count > 0
-                        Dim c As Control = all.Dequeue()
-                        texts.Add(c.Text)
-                        For Each child As Control In c.Controls
-                            all.Enqueue(child)
-                        Next
-                    Loop
-                    Dim button As Button = box.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
-                    If button IsNot Nothing Then button.PerformClick() Else box.Close()
-                Next
-            End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     <Fact>
     Public Sub GridExport_WritesHeadersAndCellsWithDatesDayFirstAndSavesTheWorkbook()
         Dim table As New DataTable
@@ -45,16 +13,13 @@ Public Class FormBExportTests
             form.Show()
             Application.DoEvents()
             Dim excel As Object = CreateObject("Excel.Application")
-            Dim texts As New List(Of String)
-            Using AnswerNextMessageBox("No", texts)
-                mdlCommon.MRV_FormBEInvoiceSystemMultiSheet(grid, "Sheet/1", mExcel:=excel, lastSheet:=True, exPath:=path)
-            End Using
+            Dim texts = Dialogs.Answer(Sub() mdlCommon.MRV_FormBEInvoiceSystemMultiSheet(grid, "Sheet/1", mExcel:=excel, lastSheet:=True, exPath:=path), DialogResult.No)
             Dim sheet As Object = excel.ActiveWorkbook.Sheets(1)
             Assert.Equal("Sheet1", sheet.Name)
             Assert.Equal({"Party", "Bills", "Date"}, {sheet.Cells(1, 1).Value, sheet.Cells(1, 2).Value, sheet.Cells(1, 3).Value})
             Assert.Equal({"Shree Agencies", "12", "30-11-2021"}, {sheet.Cells(3, 1).Value, sheet.Cells(3, 2).Value, sheet.Cells(3, 3).Value})
             Assert.Null(sheet.Cells(4, 1).Value)
-            Assert.Contains(texts, Function(t) t IsNot Nothing AndAlso t.Contains("Form-B Of E-Invoice System Generated Successfully") AndAlso t.Contains("Do You Want To Open"))
+            Assert.Contains(texts, Function(t) t.Contains("Form-B Of E-Invoice System Generated Successfully") AndAlso t.Contains("Do You Want To Open"))
         End Using
         Dim saved As String = IO.File.ReadAllText(path)
         IO.File.Delete(path)
