@@ -98,8 +98,8 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         ''' <summary>The block between two A1 addresses, e.g. Range("a1", "sf1").</summary>
-        Public Function Range(cell1 As String, Optional cell2 As String = Nothing) As CellRange
-            Dim a = ParseAddress(cell1), b = ParseAddress(If(cell2, cell1))
+        Public Function Range(cell1 As String, cell2 As String) As CellRange
+            Dim a = ParseAddress(cell1), b = ParseAddress(cell2)
             Return New CellRange(Me, Math.Min(a.Item1, b.Item1), Math.Min(a.Item2, b.Item2),
                                  Math.Abs(b.Item1 - a.Item1) + 1, Math.Abs(b.Item2 - a.Item2) + 1)
         End Function
@@ -144,7 +144,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         ''' <summary>Reads the top-left cell; a 2-D array fills the block from its first element,
-        ''' a 1-D array fills a row, any other value every cell.</summary>
+        ''' any other value every cell.</summary>
         Public Property Value As Object
             Get
                 Dim v As Object = Nothing
@@ -159,9 +159,6 @@ Namespace Microsoft.Office.Interop.Excel
                         If arr IsNot Nothing AndAlso arr.Rank = 2 Then
                             If r >= arr.GetLength(0) OrElse c >= arr.GetLength(1) Then Continue For
                             item = arr.GetValue(arr.GetLowerBound(0) + r, arr.GetLowerBound(1) + c)
-                        ElseIf arr IsNot Nothing Then
-                            If c >= arr.Length Then Continue For
-                            item = arr.GetValue(arr.GetLowerBound(0) + c)
                         End If
                         If item Is Nothing OrElse TypeOf item Is DBNull Then
                             sheet.CellValues.Remove(Key(row + r, col + c))
