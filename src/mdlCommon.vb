@@ -471,6 +471,7 @@ Public Module mdlCommon
                 Dim responseStream As System.IO.Stream = response.GetResponseStream()
                 Dim reader As New StreamReader(responseStream, System.Text.Encoding.UTF8)
                 responseString = reader.ReadToEnd()
+                response.Close()
                 Return responseString
             Catch ex As Exception
                 token = ""
