@@ -3,10 +3,15 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Message boxes block a test: this runs an action and answers each message box it shows,
-''' returning their texts.
+''' The forms in a test: their controls by name, and the message boxes their handlers show.
 ''' </summary>
 Public Module Dialogs
+    Public Function Field(form As Form, name As String) As Control
+        Return form.Controls.Find(name, True).Single()
+    End Function
+
+    ''' <summary>Message boxes block a test: runs an action and answers each message box it shows,
+    ''' returning their texts.</summary>
     Public Function Answer(action As Action, Optional reply As DialogResult = DialogResult.OK) As List(Of String)
         Dim texts As New List(Of String)
         Dim timer As New Timer With {.Interval = 100}

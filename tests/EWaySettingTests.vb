@@ -8,10 +8,6 @@ Public Class EWaySettingTests
         Return form
     End Function
 
-    Private Shared Function Field(form As Form, name As String) As Control
-        Return form.Controls.Find(name, True).Single()
-    End Function
-
     Private Shared Function Save(form As Form) As List(Of String)
         Return Dialogs.Answer(AddressOf CType(Field(form, "btnSaveLoginDetails"), Button).PerformClick)
     End Function

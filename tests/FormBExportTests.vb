@@ -12,14 +12,7 @@ Public Class FormBExportTests
 
     ''' <summary>Runs the e-invoice check of the bills as the host does; it must come out "Ok".</summary>
     Private Shared Sub CheckBills(bills As String)
-        Dim main As New clsMain("REG-001", TestDb.Create(MoreBills), "admin")
-        clsMainM.invno = bills
-        JK_ModCommonForAll.cDt1 = #10/1/2020#
-        JK_ModCommonForAll.cDt2 = #10/31/2020#
-        Using form As New frmGSTNew
-            form.Show()
-            Application.DoEvents()
-        End Using
+        PmsDatabaseTests.Check(bills, extraSql:=MoreBills).Dispose()
         Assert.Equal("Ok", clsMainM.returnData)
     End Sub
 

@@ -5,10 +5,6 @@
 Public Class GstApiTests
     Private Const Reg As String = "PMS1001"
 
-    Private Shared Function Field(form As Form, name As String) As Control
-        Return form.Controls.Find(name, True).Single()
-    End Function
-
     Private Shared Function ShowLogin(connection As String, operatorName As String) As frmLoginGstApi
         Dim library As New clsMain(Reg, connection, operatorName)
         Dim form As New frmLoginGstApi

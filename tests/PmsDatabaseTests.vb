@@ -3,8 +3,8 @@ Public Class PmsDatabaseTests
     Private Shared ReadOnly Dt1 As Date = #10/1/2020#, Dt2 As Date = #10/31/2020#
 
     ''' <summary>Starts as the PMS program does, shows frmGSTNew for the bills (an IN list) and returns the form.</summary>
-    Private Shared Function Check(bills As String, Optional from As Date = Nothing) As frmGSTNew
-        Dim main As New clsMain("REG-001", TestDb.Create(), "admin")
+    Friend Shared Function Check(bills As String, Optional from As Date = Nothing, Optional extraSql As String = "") As frmGSTNew
+        Dim main As New clsMain("REG-001", TestDb.Create(extraSql), "admin")
         clsMainM.invno = bills
         JK_ModCommonForAll.cDt1 = If(from = Nothing, Dt1, from)
         JK_ModCommonForAll.cDt2 = Dt2

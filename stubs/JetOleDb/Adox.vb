@@ -14,9 +14,6 @@ Namespace ADODB
                 con.Open()
             End Using
         End Sub
-
-        Public Sub Close()
-        End Sub
     End Class
 End Namespace
 

@@ -146,14 +146,16 @@ Friend Module JetSql
     End Function
 
     ''' <summary>A statement or a parenthesised part of one: its queries (split at UNION) are read
-    ''' with their own scope; elsewhere its groups are looked into.</summary>
-    Private Sub ProcessLevel(items As List(Of Tok), scopes As List(Of Scope))
+    ''' with their own scope; elsewhere its groups are looked into. Returns the qualified names
+    ''' its queries give out (see ProcessQuery).</summary>
+    Private Function ProcessLevel(items As List(Of Tok), scopes As List(Of Scope)) As HashSet(Of String)
+        Dim dups As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Dim first As Tok = items.FirstOrDefault(Function(t) t.Kind <> " ")
         If first IsNot Nothing AndAlso first.Is_("select") Then
             Dim start As Integer = 0
             For i As Integer = 0 To items.Count
                 If (i = items.Count OrElse items(i).Is_("union")) AndAlso i > start Then
-                    ProcessQuery(items, start, i, scopes)
+                    dups.UnionWith(ProcessQuery(items, start, i, scopes))
                     start = i + 1
                 End If
             Next
@@ -162,7 +164,8 @@ Friend Module JetSql
                 If t.Kind = "(" Then ProcessLevel(t.Items, scopes)
             Next
         End If
-    End Sub
+        Return dups
+    End Function
 
     ''' <summary>One SELECT (items(start) to items(stop - 1)); returns the qualified names its
     ''' result gives out because their column name comes twice in it.</summary>
@@ -215,19 +218,10 @@ Friend Module JetSql
                 k += 1 : Continue While
             End If
             If expect AndAlso (t.IsName OrElse t.Kind = "(") Then
-                Dim dups As HashSet(Of String) = Nothing
                 If t.Kind = "(" AndAlso t.IsQuery Then
-                    dups = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-                    Dim start As Integer = 0
-                    For i As Integer = 0 To t.Items.Count
-                        If (i = t.Items.Count OrElse t.Items(i).Is_("union")) AndAlso i > start Then
-                            dups.UnionWith(ProcessQuery(t.Items, start, i, outer))
-                            start = i + 1
-                        End If
-                    Next
+                    scope.Dups.UnionWith(ProcessLevel(t.Items, outer))
                     derived.Add(t)
                     scope.HasDerived = True
-                    scope.Dups.UnionWith(dups)
                 ElseIf t.Kind = "(" Then
                     ReadSources(t.Items, scope, derived, outer)
                 Else

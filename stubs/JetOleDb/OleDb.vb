@@ -99,16 +99,6 @@ Namespace OleDb
             Values.Add(value)
             Return value
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Values.Count
-            End Get
-        End Property
-
-        Public Sub Clear()
-            Values.Clear()
-        End Sub
     End Class
 
     Public Class OleDbCommand
