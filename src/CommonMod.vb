@@ -33,9 +33,8 @@ Public Module CommonMod
             ' Every pattern spans exactly 15 characters, and the length is already 15, so a match
             ' covers the whole input. The first matching pattern decides the result.
             If Regex.IsMatch(GSTIN, gstRegex) Then
-                ' The comparison is case-sensitive against an uppercase check character, so a
-                ' lowercase final letter fails.
-                Return GSTIN.Chars(GSTIN.Length - 1).Equals(GenerateCheckSum(GSTIN.Substring(0, GSTIN.Length - 1)))
+                ' The check character is compared upper-cased, as the checksum is computed.
+                Return Char.ToUpper(GSTIN.Chars(GSTIN.Length - 1)).Equals(GenerateCheckSum(GSTIN.Substring(0, GSTIN.Length - 1)))
             End If
         Next
 

@@ -15,8 +15,10 @@ Public Class FrmDeleteIRN
         ' number stays one SQL literal.
         tmpSTR = "SELECT  IRN from Einvoice where invno='" & LabelBillNo.Text.Replace("'", "''") & "'"
         Dim dtpms As New DataTable
-        ' With no Einvoice row for the bill, Rows(0) throws and loading stops.
-        LabelIrnNo.Text = pmsFillTable(tmpSTR, "").Rows(0).Item(0)
+        ' With no Einvoice row for the bill there is no IRN to cancel: say so and close.
+        dtpms = pmsFillTable(tmpSTR, "")
+        If dtpms.Rows.Count = 0 Then MsgBox("No IRN Found For Bill No " & LabelBillNo.Text & ".") : Me.Close() : Exit Sub
+        LabelIrnNo.Text = dtpms.Rows(0).Item(0)
 
         ' Reason code stays fixed at 1; only the remarks can be edited.
         TextBoxCancelRes.Text = "1"

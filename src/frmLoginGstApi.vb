@@ -21,9 +21,10 @@ Public Class frmLoginGstApi
     Private eWayProductionGstin As String = ""
     Private eWayProductionUserName As String = ""
     Private eWayProductionPassword As String = ""
+    Private allowedUsersRead As Boolean = False
     Private Sub frmLoginGstApi_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim operatorlng As Integer = fnGetOperator()
-        If operatorlng <> 0 Or operatorlng = 1 Then
+        If operatorlng <> 0 And operatorlng <> 1 Then
             Me.Close()
             Exit Sub
         End If
@@ -48,6 +49,7 @@ Public Class frmLoginGstApi
             If IsNothing(dtSetting) Then
                 MsgBox("Server Not Response. Please Check Internet Connection")
                 Me.Close()
+                Exit Sub
             End If
             If dtSetting.Rows.Count <> 0 Then
                 txtGstin.Text = SettingText(dtSetting.Rows(0), "GSTIN")
@@ -61,7 +63,7 @@ Public Class frmLoginGstApi
                 txtGstin.Text = pmsFillTable(sql, "").Rows(0)(0).ToString
             End If
         Catch ex As Exception
-
+            MsgBox("E-Invoice setting could not be loaded. " + ex.Message)
         End Try
   
     End Sub
@@ -288,6 +290,7 @@ Public Class frmLoginGstApi
                 Dim myDeserializedObjList As List(Of Integer) = JsonConvert.DeserializeObject(Of List(Of Integer))(Result)
                 If myDeserializedObjList IsNot Nothing Then
                     lstCustumer = myDeserializedObjList
+                    allowedUsersRead = True
                 End If
             End If
         Catch
@@ -308,6 +311,8 @@ Public Class frmLoginGstApi
 
     End Function
     Function fnSaveGridItem()
+        ' Unless the allowed users were read, the grid doesn't show them: saving it would drop them.
+        If Not allowedUsersRead Then Return 0
         Dim lstAllow As New List(Of clsApiUser)
         Dim obj As clsApiUser
         Dim isSelect As Integer = 0

@@ -27,10 +27,12 @@ Public Module mdlCommon
         For Each tblADOXTable In cnADOXCat.tables
             If LCase(tblADOXTable.Name) = LCase(tblName) Then
                 MR_PMSCheckTable = True
+                rsADOXTable.Close()
                 Exit Function
             End If
         Next
 
+        rsADOXTable.Close()
         cnADOXCat = Nothing
         rsADOXTable = Nothing
     End Function
@@ -65,6 +67,8 @@ Public Module mdlCommon
         Else
             xlsRowLimit = 65535
         End If
+        objExcel.Quit()
+        dmReleaseObjects(objExcel)
 
         Dim o As Object = Reflection.Missing.Value
 
@@ -233,7 +237,7 @@ Public Module mdlCommon
                         count2 = count2 + 1
                         str2 = objWorkSheet.Cells(j1 + 5, 2).Value & "" & objWorkSheet.Cells(j1 + 5, 3).Value
                         If dtMn.Rows(7)(1) = "Yes" Then
-                            Do While Len(CStr(objWorkSheet.Cells(j1 + 5, 29).Value)) < 3
+                            Do While Len(CStr(objWorkSheet.Cells(j1 + 5, 29).Value)) < 3 And Len(CStr(objWorkSheet.Cells(j1 + 5, 29).Value)) > 0
                                 objWorkSheet.Cells(j1 + 5, 29).Value = CStr(objWorkSheet.Cells(j1 + 5, 29).Value) & Left(objWorkSheet.Cells(j1 + 5, 29).Value, 1)
 
                             Loop
@@ -251,6 +255,9 @@ Public Module mdlCommon
                 Dim Col_arr() As String = Split(blankCol, ",")
                 For c = 0 To Col_arr.Length - 1
                     objWorkSheet.Cells(1, c + 1).value = Col_arr(c)
+                Next
+                For Col = 0 To dg.ColumnCount - 1
+                    arfilcol.Add(dg.Columns(Col).ValueType.ToString())
                 Next
             Else
                 For Col = 0 To dg.ColumnCount - 1
@@ -344,6 +351,7 @@ Public Module mdlCommon
             asCon.Close()
         Catch ex As Exception
             If asCon.State = ConnectionState.Open Then asCon.Close()
+            Throw
         End Try
         Return rowsaffected
     End Function
@@ -355,8 +363,11 @@ Public Module mdlCommon
         Dim sqlAdapter As New OleDb.OleDbDataAdapter
         Dim sqldatatable As New DataTable
         sqlAdapter = New OleDb.OleDbDataAdapter(Query, server)
-        sqlAdapter.Fill(sqldatatable)
-        server.Close()
+        Try
+            sqlAdapter.Fill(sqldatatable)
+        Finally
+            server.Close()
+        End Try
 
         Return sqldatatable
     End Function
@@ -382,7 +393,7 @@ Public Module mdlCommon
         Dim index As Integer = 0
         Dim TheInv As String = "PIECES"
         Dim o() As String = {"BAGS", "BALE", "BUNDLES", "BUCKLES", "BILLION OF UNITS", "BOX", "BOTTLES", "BUNCHES", "CANS", "CUBIC METERS", "CUBIC CENTIMETERS", "CENTIMETERS", "CARTONS", "DOZENS", "DRUMS", "GREAT GROSS", "GRAMMES", "GROSS", "GROSS YARDS", "KILOGRAMS", "KILOLITRE", "KILOMETRE", "MILILITRE", "METERS", "METRIC TON", "NUMBERS", "PACKS", "PIECES", "PAIRS", "QUINTAL", "ROLLS", "SETS", "SQUARE FEET", "SQUARE METERS", "SQUARE YARDS", "TABLETS", "TEN GROSS", "THOUSANDS", "TONNES", "TUBES", "US GALLONS", "UNITS", "YARDS", "OTHERS"}
-        TheInv = Array.Find(Of String)(o, Function(s As String) s.ToString.Contains(ustr))
+        TheInv = If(Array.Find(Of String)(o, Function(s As String) s = ustr), Array.Find(Of String)(o, Function(s As String) ustr <> "" AndAlso s.ToString.Contains(ustr)))
         If TheInv = "" Then
             Return "PIECES"
         Else
@@ -420,6 +431,8 @@ Public Module mdlCommon
         For Each urlValue As String In urls
             Try
                 Dim request As Net.HttpWebRequest = CType(Net.WebRequest.Create(urlValue), Net.HttpWebRequest)
+                ' The password is in the path: it goes over plain http only to this machine.
+                If request.RequestUri.Scheme = Uri.UriSchemeHttp AndAlso Not request.RequestUri.IsLoopback Then Continue For
                 request.Method = "GET"
                 request.PreAuthenticate = True
                 request.ContentType = "application/json"
@@ -510,7 +523,7 @@ Public Module mdlCommon
             If Method = "PUT" Then request.Method = RestSharp.Method.PUT
             request.RequestFormat = RestSharp.DataFormat.Json
             request.AddBody(Newtonsoft.Json.JsonConvert.SerializeObject(setdata))
-            response = client.Post(request)
+            response = client.Execute(request)
         Else
 
             response = client.Get(request)

@@ -1,11 +1,11 @@
 Module mdlGSTR
     Public unonamt As Double = 0
     ''' <summary>
-    ''' Builds the e-invoicing Form B report. With On Error Resume Next, a failing step is skipped
-    ''' and the next line still runs.
+    ''' Builds the e-invoicing Form B report. A failing step stops it, and its error goes back
+    ''' through clsMainM.returnData.
     ''' </summary>
     Public Sub MRV_EInvoicingSystemFormB(ByVal frm As Object, Optional invType As String = "Sale")
-        On Error Resume Next
+        On Error GoTo ReportError
         frm.btnCRReport.Enabled = False
         frm.btnSync.Enabled = False
         frm.btnCRReport.Tag = ""
@@ -45,12 +45,13 @@ Module mdlGSTR
         cDate1 = cDt1 : cDate2 = cDt2
         ' A period starting before e-invoicing began stops here. The message goes back through
         ' clsMainM.returnData, and the buttons stay disabled.
-        If cDate1 < "01/10/2020" Then
+        If cDate1 < #10/1/2020# Then
             Dim rrMsg As String = ""
             rrMsg = Space(3) & "E-INVOICE IS APPLICABLE FROM '01/10/2020'." & vbCrLf _
                 & Space(3) & "DATE PERIOD BEFORE '01/10/2020' IS INVLAID." & vbCrLf _
                 & Space(3) & "WANT TO RE-ENTER CORRECT DATE? PRESS OK."
             clsMainM.returnData = rrMsg
+            ConnPMS.Close()
             Exit Sub
         End If
         Dim mFont As New Font("Consolas", 15, FontStyle.Regular)
@@ -60,12 +61,19 @@ Module mdlGSTR
 
         If cTyp2 = "TMS" Then RemVTp = 2
 
-        RemVTp = 2
+        If RemVTp <> 1 Then RemVTp = 2
         ' The report is built only when RemVTp is not 1. It fills the form's dg grid and lblGSTR
         ' label.
         If RemVTp <> 1 Then
             MRV_FormBEInvoiceSystem_20042021(frm, frm.dg, frm.lblGSTR, cDate1, cDate2, RemVTp, cTyp2, invType)
         End If
+        frm.lblProcess.Text = ""
+        mFont.Dispose() : mFont2.Dispose() : mFont3.Dispose()
+        ConnPMS.Close()
+        Exit Sub
+ReportError:
+        clsMainM.returnData = Space(3) & "E-INVOICE CHECK FAILED: " & Err.Description
+        If ConnPMS IsNot Nothing Then ConnPMS.Close()
         frm.lblProcess.Text = ""
     End Sub
 End Module

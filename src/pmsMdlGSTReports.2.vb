@@ -42,11 +42,9 @@ Partial Module pmsMdlGSTReports
     ''' set, it also applies a fixed 13-column layout.
     ''' </summary>
     Public Sub MRV_EINVOICING_MAIN(ByVal dg As DataGridView, ByVal prjname As String, ByVal bill_no As String, ByVal dtMn As DataTable, Optional ByVal src As Integer = 0, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        ' Every failing statement below is skipped silently. If the company table has no rows, the
-        ' report call fails and the grid is bound to an empty table. If the grid has fewer than 13
-        ' columns or 3 rows, the layout lines past that point do nothing. The connection is still
-        ' closed at the end.
-        On Error Resume Next
+        ' A failing statement up to the report call raises its error to the caller, as when the
+        ' company table has no rows. From the grid's binding on, a failing statement is skipped: if
+        ' the grid has fewer than 13 columns or 3 rows, the layout lines past that point do nothing.
         Dim con As New OleDbConnection
         Call pmsOpenConnection(con)
         Dim dtMain As New DataTable
@@ -80,6 +78,7 @@ Partial Module pmsMdlGSTReports
         ' The grid must be unbound before Rows.Clear, which throws on a data-bound DataGridView.
         ' Clearing the columns removes any layout left from an earlier binding, so the columns are
         ' rebuilt from dtSale.
+        On Error Resume Next
         dg.DataSource = Nothing
         dg.Rows.Clear()
         dg.Columns.Clear()
@@ -170,8 +169,8 @@ Partial Module pmsMdlGSTReports
             dg.Rows(2).Height = 30
         End If
 
-        ' The connection opened above is closed here on every path, because On Error Resume Next
-        ' never leaves the sub early.
+        ' The connection opened above is closed here once the report call has succeeded, because
+        ' On Error Resume Next never leaves the sub early after it.
         con.Close()
         prjname = Nothing
 
@@ -181,9 +180,8 @@ Partial Module pmsMdlGSTReports
     ''' report routines.
     ''' </summary>
     Public Sub MRV_EINVOICINGITEMS_MAIN(ByVal dg As DataGridView, ByVal prjname As String, ByVal bill_no As String, ByVal dtMn As DataTable, Optional ByVal src As Integer = 0, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        ' Errors are skipped here too. With no company row the items grid stays empty, and with
-        ' fewer than 13 columns or 3 rows the layout stops partway without any message.
-        On Error Resume Next
+        ' As above: with no company row the error reaches the caller, and with fewer than 13
+        ' columns or 3 rows the layout stops partway without any message.
         Dim con As New OleDbConnection
         Call pmsOpenConnection(con)
         Dim dtMain As New DataTable
@@ -213,6 +211,7 @@ Partial Module pmsMdlGSTReports
         End If
 
         ' Unbinding comes first because Rows.Clear throws while a DataSource is set.
+        On Error Resume Next
         dg.DataSource = Nothing
         dg.Rows.Clear()
         dg.Columns.Clear()

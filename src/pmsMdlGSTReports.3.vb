@@ -2,7 +2,6 @@ Imports PmsGstValidationDll.JK_ModCommonForAll
 Partial Module pmsMdlGSTReports
 
     Private Sub MRV_EINVOICINGITEMSREPORT(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDb.OleDbConnection, bill_no As String, ByVal dtMn As DataTable, Optional ByVal useCusParty As Boolean = True, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        On Error Resume Next
         Dim dtParams As New DataTable, dtHead As New DataTable, dtBody As New DataTable, dtRowMain As DataRow
         Dim lc As Integer, ic As Integer, icl As Integer, ic2 As Integer, ic1 As Integer, icz As Integer
         Dim tsqTax As String, tsq As String, prdptrvat As String, prdptr As String, acList As String, ar2p As String, aq2p As String, ar1p As String, aq1p As String
@@ -244,19 +243,19 @@ Partial Module pmsMdlGSTReports
                     Do Until icz > dtStkVaT.Rows.Count - 1
                         If Not IsDBNull(dtStkVaT.Rows(icz)("gsttype")) Then
                             If dtStkVaT.Rows(icz)("gsttype") = 0 Then
-                                strCplcode = dtStkVaT.Rows(icz)("StructureName").ToString
+                                strCplcode = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtStkVaT.Rows(icz)("gsttype") = 2 Then
-                                strCNoP = dtStkVaT.Rows(icz)("StructureName").ToString
+                                strCNoP = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtStkVaT.Rows(icz)("gsttype") = 1 Then
-                                strconsignortype = dtStkVaT.Rows(icz)("StructureName").ToString
+                                strconsignortype = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtStkVaT.Rows(icz)("gsttype") = 4 Then
-                                strcplcity = dtStkVaT.Rows(icz)("StructureName").ToString
+                                strcplcity = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtStkVaT.Rows(icz)("gsttype") = 3 Then
-                                strcmscls = "[" & dtStkVaT.Rows(icz)("StructureName").ToString & "]"
+                                strcmscls = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                         End If
                         icz = icz + 1
@@ -364,8 +363,11 @@ Partial Module pmsMdlGSTReports
 
         If pflag = True Then
 
-            dtRowMain = dtMain.NewRow
-            dtMain.Rows.Add(dtRowMain)
+            ' Rows 0 to 2 come before the items, which start at row 3.
+            For ir As Integer = 0 To 2
+                dtRowMain = dtMain.NewRow
+                dtMain.Rows.Add(dtRowMain)
+            Next
 
             dtItem.Dispose()
             dtItem = New DataTable
@@ -376,10 +378,12 @@ Partial Module pmsMdlGSTReports
                 For ir As Integer = 0 To dtItem.Rows.Count - 1
                     For jc As Integer = 0 To dtItem.Columns.Count - 1
 
-                        dtRowMain = dtMain.NewRow
-                        dtMain.Rows.Add(dtRowMain)
+                        If jc = 0 Then
+                            dtRowMain = dtMain.NewRow
+                            dtMain.Rows.Add(dtRowMain)
+                        End If
                         dtMain.Rows(ir + 3)(jc) = dtItem.Rows(ir)(jc)
-                        If jc = 4 Or jc = 11 Or jc = 12 Then
+                        If (jc = 4 Or jc = 11 Or jc = 12) And dtItem.Columns(jc).DataType IsNot GetType(String) Then
                             dtMain.Rows(ir + 3)(jc) = Format(Val(dtMain.Rows(ir + 3)(jc).ToString), "########0.00")
                         End If
 
@@ -387,19 +391,20 @@ Partial Module pmsMdlGSTReports
                 Next
             End If
 
-            dtDoc = dtItem.DefaultView.ToTable(True, "GSTIN/UIN of Recipient")
+            ' The items hold no buyer or invoice value: those come from the bills' e-invoice table.
+            dtDoc = gsthsn.Tables("eInvoice Detail").DefaultView.ToTable(True, "Buyer GSTIN *")
             ic1 = dtDoc.Rows.Count
             dtDoc.Dispose()
             dtDoc = New DataTable
-            dtDoc = dtItem.DefaultView.ToTable(True, "Invoice Number")
+            dtDoc = dtItem.DefaultView.ToTable(True, "Document Number *")
             ic2 = dtDoc.Rows.Count
             dtDoc.Dispose()
             dtDoc = New DataTable
-            dtDoc = dtItem.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
+            dtDoc = gsthsn.Tables("eInvoice Detail").DefaultView.ToTable(True, "Document Number *", "Total Invoice value *")
 
-            tinvamt = Val(dtDoc.Compute("sum([Invoice Value])", "").ToString)
-            tamt = Val(dtItem.Compute("sum([Taxable Value])", "").ToString)
-            cessv = Val(dtItem.Compute("sum([Cess Amount])", "").ToString)
+            tinvamt = Val(dtDoc.Compute("sum([Total Invoice value *])", "").ToString)
+            tamt = Val(dtItem.Compute("sum([Taxable value *])", "").ToString)
+            cessv = Val(dtItem.Compute("sum([Cess Amt Adval (Rs)])", "").ToString)
 
             dtMain.Rows(1)(0) = ic1
             dtMain.Rows(1)(2) = ic2

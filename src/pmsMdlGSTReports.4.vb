@@ -4,7 +4,6 @@ Partial Module pmsMdlGSTReports
 
     Private Sub MRV_EINVOICINGREPORT(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDbConnection, bill_no As String, dtMn As DataTable, Optional useCusParty As Boolean = True, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False, Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional pflag As Boolean = False, Optional prjnm As String = "PMS")
 
-        On Error Resume Next
         Dim dtexcel As New DataTable
         Dim drexcel As DataRow
         Dim partyStart As Integer, partyType As Integer, partyCount As Integer, invoiceCount As Integer, recipientCount As Integer
@@ -42,12 +41,12 @@ Partial Module pmsMdlGSTReports
         Dim CStateName As Object = ""
 
         STCCode = dbComp2.Rows(0).Item("STCODE")
-        CBnm = "'" & dbComp2.Rows(0).Item("name") & "'"
-        CAddr1 = "'" & dbComp2.Rows(0).Item("address1") & "'"
-        CAddr2 = "'" & dbComp2.Rows(0).Item("address2") & "'"
-        CCity = "'" & dbComp2.Rows(0).Item("city") & "'"
-        CPcode = "'" & dbComp2.Rows(0).Item("pincode") & "'"
-        CStateName = "'" & dbComp2.Rows(0).Item("StateName") & "'"
+        CBnm = "'" & Replace(dbComp2.Rows(0).Item("name") & "", "'", "''") & "'"
+        CAddr1 = "'" & Replace(dbComp2.Rows(0).Item("address1") & "", "'", "''") & "'"
+        CAddr2 = "'" & Replace(dbComp2.Rows(0).Item("address2") & "", "'", "''") & "'"
+        CCity = "'" & Replace(dbComp2.Rows(0).Item("city") & "", "'", "''") & "'"
+        CPcode = "'" & Replace(dbComp2.Rows(0).Item("pincode") & "", "'", "''") & "'"
+        CStateName = "'" & Replace(dbComp2.Rows(0).Item("StateName") & "", "'", "''") & "'"
 
         'setting from and to date value in local variable
         FromDate = P_Dt1
@@ -211,19 +210,19 @@ Partial Module pmsMdlGSTReports
                     For i = 0 To dtp3.Rows.Count - 1
                         If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
                             If dtp3.Rows(i).Item("gsttype") = 0 Then
-                                tmstrg1 = dtp3.Rows(i).Item("StructureName").ToString
+                                tmstrg1 = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtp3.Rows(i).Item("gsttype") = 2 Then
-                                tmstrg = dtp3.Rows(i).Item("StructureName").ToString
+                                tmstrg = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtp3.Rows(i).Item("gsttype") = 1 Then
-                                tmstrg2 = dtp3.Rows(i).Item("StructureName").ToString
+                                tmstrg2 = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtp3.Rows(i).Item("gsttype") = 4 Then
-                                tmstrg3 = dtp3.Rows(i).Item("StructureName").ToString
+                                tmstrg3 = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtp3.Rows(i).Item("gsttype") = 3 Then
-                                adlcess = "[" & dtp3.Rows(i).Item("StructureName").ToString & "]"
+                                adlcess = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                         End If
                     Next
@@ -271,6 +270,8 @@ Partial Module pmsMdlGSTReports
 
                 mtstrg = "(" & mtstrg & ") AS " & mtstrg1
                 Onamtsql = "SUM(" & mtstrg1 & ")"
+                'with no IGST account, IGST on intra-state supply is never used
+                If tcsstrg = "" Then tcsstrg = "1=0"
             End If
 
             eInvSql = ""
@@ -326,8 +327,11 @@ Partial Module pmsMdlGSTReports
         gsthsn.Tables.Add(dtexcel)
 
         If pflag = True Then
-            drexcel = dtMain.NewRow
-            dtMain.Rows.Add(drexcel)
+            'rows 0 to 2 come before the data, which starts at row 3
+            For ctr1 As Integer = 0 To 2
+                drexcel = dtMain.NewRow
+                dtMain.Rows.Add(drexcel)
+            Next
 
             dtexcel.Dispose()
             dtexcel = New DataTable
@@ -335,31 +339,33 @@ Partial Module pmsMdlGSTReports
                 dtexcel = gsthsn.Tables("eInvoice Detail")
                 For ctr2 As Integer = 0 To dtexcel.Rows.Count - 1
                     For ctr3 As Integer = 0 To dtexcel.Columns.Count - 1
-                        drexcel = dtMain.NewRow
-                        dtMain.Rows.Add(drexcel)
+                        If ctr3 = 0 Then
+                            drexcel = dtMain.NewRow
+                            dtMain.Rows.Add(drexcel)
+                        End If
                         dtMain.Rows(ctr2 + 3).Item(ctr3) = dtexcel.Rows(ctr2).Item(ctr3)
 
-                        If ctr3 = 4 Or ctr3 = 11 Or ctr3 = 12 Then
+                        If (ctr3 = 4 Or ctr3 = 11 Or ctr3 = 12) And dtexcel.Columns(ctr3).DataType IsNot GetType(String) Then
                             dtMain.Rows(ctr2 + 3).Item(ctr3) = Format(Val(dtMain.Rows(ctr2 + 3).Item(ctr3).ToString), "########0.00")
                         End If
                     Next
                 Next
             End If
             'dtexcel Group by used for count of distinct rows
-            ck = dtexcel.DefaultView.ToTable(True, "GSTIN/UIN of Recipient")
+            ck = dtexcel.DefaultView.ToTable(True, "Buyer GSTIN *")
             recipientCount = ck.Rows.Count
             ck.Dispose()
             ck = New DataTable
 
-            ck = dtexcel.DefaultView.ToTable(True, "Invoice Number")
+            ck = dtexcel.DefaultView.ToTable(True, "Document Number *")
             invoiceCount = ck.Rows.Count
             ck.Dispose()
             ck = New DataTable
 
-            ck = dtexcel.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
-            dbInvAmt = Val(ck.Compute("sum([Invoice Value])", "").ToString)
-            dbAssVal = Val(dtexcel.Compute("sum([Taxable Value])", "").ToString)
-            dblTotCessAmt = Val(dtexcel.Compute("sum([Cess Amount])", "").ToString)
+            ck = dtexcel.DefaultView.ToTable(True, "Document Number *", "Total Invoice value *")
+            dbInvAmt = Val(ck.Compute("sum([Total Invoice value *])", "").ToString)
+            dbAssVal = Val(dtexcel.Compute("sum([Total Taxable value *])", "").ToString)
+            dblTotCessAmt = Val(dtexcel.Compute("sum([Cess Amt])", "").ToString)
 
             dtMain.Rows(1).Item(0) = recipientCount
             dtMain.Rows(1).Item(2) = invoiceCount

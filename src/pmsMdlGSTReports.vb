@@ -36,12 +36,10 @@ Partial Module pmsMdlGSTReports
     Public HSNVLD As Boolean = False
     ''' <summary>
     ''' Results reach the caller through returnData rather than the return value. The value returned
-    ''' is "" on the full path, 0 on the exception paths and Nothing on the message exits.
+    ''' is "" on the full path, 0 on the exception paths and Nothing on the message exits. A
+    ''' failing statement raises its error to the caller.
     ''' </summary>
     Public Function MRV_FormBEInvoiceSystem_20042021(frm1 As Object, dg As DataGridView, lbl As Label, ByVal FromDate As Date, ByVal ToDate As Date, Optional ByVal defval As Integer = 1, Optional ByVal prjname As String = "PMS", Optional ByVal invType As String = "Sale")
-        ' With On Error Resume Next a failing statement is skipped, so a failed query leaves its
-        ' table empty and the checks below see no rows.
-        On Error Resume Next
         Dim dlg As New DialogResult
         ' gsthsn is shared at module level, so tables from an earlier run are removed first.
         gsthsn.Tables.Clear()
@@ -114,7 +112,7 @@ Partial Module pmsMdlGSTReports
         ' vchno is set only from clsMainM.invno, when defval is 2, prjname is "PMS" and invno is
         ' not empty. Every other call ends here with this message.
         If vchno = "" Then
-            MsgBox("No Transaction Found, For Current Date Period. Exiting!!") : Exit Function
+            MsgBox("No Transaction Found, For Current Date Period. Exiting!!") : cn.Close() : Exit Function
         Else
         End If
 
@@ -147,6 +145,7 @@ Partial Module pmsMdlGSTReports
                       Space(3) & "Which Is Not Valid In E-Invoicing System."
             returnData = taxnamelist
             Dim sbb As Boolean = True
+            cn.Close()
             Exit Function
         End If
 
@@ -156,7 +155,7 @@ Partial Module pmsMdlGSTReports
             ' for bill vchno only.
             tempres = MRV_GstValidationReport_Main(dg, lbl, True, FromDate, ToDate, New Date, New Date, False, False, Nothing, "", "GST_VALIDATION", 1, frm1, True, vchno, tmptable1, invType)
             If tempres = "EXITPMS" Then
-                Return 0
+                cn.Close() : Return 0
             End If
             ' More than one grid row means the validation report listed exceptions. The grid panel
             ' then fills the form. frm1 has no declared type, so SplitContainer1 is resolved at
@@ -165,7 +164,7 @@ Partial Module pmsMdlGSTReports
                 frm1.SplitContainer1.Panel2.Visible = False
                 frm1.SplitContainer1.Panel1.Dock = DockStyle.Fill
                 Dim sbb As Boolean = True
-                returnData = "Exception Found In Data!! " & vbNewLine & " Please Resolve That and Try again" : Return 0
+                returnData = "Exception Found In Data!! " & vbNewLine & " Please Resolve That and Try again" : cn.Close() : Return 0
             End If
         End If
 
@@ -216,7 +215,6 @@ Partial Module pmsMdlGSTReports
     Optional ByVal EINVCETYPE As Boolean = False,
     Optional ByVal bill_no As String = "",
     Optional ByVal dtMn As DataTable = Nothing, Optional ByVal invType As String = "Sale")
-        On Error Resume Next
         Dim cn As New OleDb.OleDbConnection
         Dim cn2 As New OleDb.OleDbConnection
         ' cn2 is opened only when no connection string is given; cn is always opened.
@@ -241,6 +239,7 @@ Partial Module pmsMdlGSTReports
             Dim NewFontCN As New Drawing.Font("Consolas", 13, FontStyle.Regular)
             Dim NewFontCB As New Drawing.Font("Consolas", 13, FontStyle.Bold)
             effect = MRV_ValidationOfTaxTable(cdt1, cdt2, cn, frm2, invType)
+            NewFontCN.Dispose() : NewFontCB.Dispose()
             rptdt1 = cdt1 : rptdt2 = cdt2
             ' When gstinout is False every heading stays "" and only the tax table check above has
             ' run.
@@ -321,6 +320,7 @@ Partial Module pmsMdlGSTReports
                    Format(rptdt1, "dd/MM/yyyy") & " TO " & Format(rptdt2, "dd/MM/yyyy") & "]"
         MRV_GstValidationReport(dg, rptdt1, rptdt2, gridorexcel, pBar, ConnectionString, wbkname,
                                     RPTTYPE, frm2, EINVCETYPE, bill_no, dtMn)
+        cn.Close() : cn2.Close()
     End Function
 
 End Module

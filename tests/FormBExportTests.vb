@@ -62,6 +62,41 @@ Public Class FormBExportTests
     End Sub
 
     <Fact>
+    Public Sub EInvoiceExport_OfAnItemWithNoBatch_LeavesItsBatchEmpty()
+        PmsDatabaseTests.Check("'107'", extraSql:="INSERT INTO sale (invno, invdate, seriesname, csno, pcode, gross, prodwisediscount, frieght, Otheradj, roundedoff, PLACEOFSUPPLY, SUPDELIVERYISSAME) VALUES ('107', '2020-10-22', 'A', '7', 201, 118, 0, 0, 0, 0, '27', 1);" &
+            "INSERT INTO saledetail VALUES ('107', 1, '', 1, 'GST18', 1, 0, 0, 100, 100, 0, 0, 0, 18, 118); INSERT INTO Sale_TaxAc VALUES ('107', 1, '', 1, 9, 100, 9, 100, 0, 0);").Dispose()
+        Assert.Equal("Ok", clsMainM.returnData)
+        Dim excel As Object = CreateObject("Excel.Application")
+        Dim export As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() mdlCommon.MRV_FormBEInvoiceSystemMultiSheet(Nothing, "Items", mExcel:=excel, sheet:=3, oldnew:=False, dtMn:=Answers()))
+        Assert.True(export.Wait(TimeSpan.FromSeconds(20)), "the export did not end")
+        Assert.Equal({"107", ""}, {excel.ActiveWorkbook.Sheets(3).Cells(5, 2).Value, CStr(excel.ActiveWorkbook.Sheets(3).Cells(5, 29).Value)})
+    End Sub
+
+    <Fact>
+    Public Sub UnitCodes_AreTheUnitOfTheSameNameBeforeOneThatHoldsIt()
+        Assert.Equal({"GROSS", "METERS", "CENTIMETERS", "DOZENS", "PIECES"}, {"GROSS", "METERS", "CENTIMETERS", "DOZEN", ""}.Select(Function(u) CStr(mdlCommon.MRV_EInvoicesearchstr(u))))
+    End Sub
+
+    <Fact>
+    Public Sub EInvoicingGrids_WithTheLayoutFlag_SumUpTheBillsInRow1AndListThemFromRow3()
+        Dim main As New clsMain("REG-001", TestDb.Create(), "admin")
+        JK_ModCommonForAll.P_Dt1 = "2020/10/01" : JK_ModCommonForAll.P_Dt2 = "2020/10/31"
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        Using header As New DataGridView, items As New DataGridView
+            pmsMdlGSTReports.MRV_EINVOICING_MAIN(header, "PMS", "'101','104'", Answers(), 1, mrflag:=True)
+            pmsMdlGSTReports.MRV_EINVOICINGITEMS_MAIN(items, "PMS", "'101','104'", Answers(), 1, mrflag:=True)
+            Dim bills As DataTable = CType(header.DataSource, DataTable)
+            Assert.Equal(5, bills.Rows.Count)
+            Assert.Equal({"2", "2", "1298.00"}, {bills.Rows(1)(0), bills.Rows(1)(2), bills.Rows(1)(4)})
+            Assert.Equal({"Tax Invoice", "101", "12 Station Road", "104"}, {bills.Rows(3)(4), bills.Rows(3)(5), bills.Rows(3)(11), bills.Rows(4)(5)})
+            Dim lines As DataTable = CType(items.DataSource, DataTable)
+            Assert.Equal(5, lines.Rows.Count)
+            Assert.Equal({"2", "2", "1298.00", "1100.00"}, {lines.Rows(1)(0), lines.Rows(1)(2), lines.Rows(1)(4), lines.Rows(1)(11)})
+            Assert.Equal({"101", "Paracetamol 500", "100.00", "104"}, {lines.Rows(3)(1), lines.Rows(3)(4), lines.Rows(3)(11), lines.Rows(4)(1)})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EInvoiceExport_StopsAtABillWithNegativeOtherCharges()
         CheckBills("'101','106'")
         Dim excel As Object = CreateObject("Excel.Application")
@@ -93,6 +128,9 @@ Public Class FormBExportTests
             Assert.Equal({"Shree Agencies", "12", "30-11-2021"}, {sheet.Cells(3, 1).Value, sheet.Cells(3, 2).Value, sheet.Cells(3, 3).Value})
             Assert.Null(sheet.Cells(4, 1).Value)
             Assert.Contains(texts, Function(t) t.Contains("Form-B Of E-Invoice System Generated Successfully") AndAlso t.Contains("Do You Want To Open"))
+            Dim named As Object = CreateObject("Excel.Application")
+            mdlCommon.MRV_FormBEInvoiceSystemMultiSheet(grid, "Named", mExcel:=named, blankCol:="Party Name,Bill Count,Bill Date")
+            Assert.Equal({"Bill Count", "Shree Agencies", "30-11-2021"}, {named.ActiveWorkbook.Sheets(1).Cells(1, 2).Value, named.ActiveWorkbook.Sheets(1).Cells(3, 1).Value, named.ActiveWorkbook.Sheets(1).Cells(3, 3).Value})
         End Using
         Dim saved As String = IO.File.ReadAllText(path)
         IO.File.Delete(path)

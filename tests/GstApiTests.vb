@@ -23,6 +23,9 @@ Public Class GstApiTests
                     ToDictionary(Function(r) CInt(r.Cells("Sno").Value), Function(r) (Ticked:=r.Cells(0).Value IsNot Nothing AndAlso CBool(r.Cells(0).Value), r.Cells(0).ReadOnly))
                 Assert.Equal({(True, True), (True, True), (True, False), (False, False)}, {ticks(1), ticks(2), ticks(3), ticks(4)})
             End Using
+            Using form As frmLoginGstApi = ShowLogin(connection, "manager")
+                Assert.True(form.Visible)
+            End Using
             Using form As frmLoginGstApi = ShowLogin(connection, "clerk")
                 Assert.False(form.Visible)
             End Using
@@ -66,6 +69,23 @@ Public Class GstApiTests
                 Assert.NotEqual("seededToken1001", Field(form, "txtAuthToken").Text)
                 Assert.Equal((Field(form, "txtAuthToken").Text, Field(form, "txtTokenExp").Text), (CStr(setting("AuthToken")), CStr(setting("TokenExpiry"))))
                 Assert.Equal({1, 2}, server.GetJson("/api/AllowUser/" & Reg).Select(Function(t) CInt(t)).OrderBy(Function(n) n))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EWaySave_OfAFormThatCouldNotReadTheAllowedUsers_LeavesThemAtTheServer()
+        clsMainM.apiUrl = "http://127.0.0.1:1"
+        Dim library As New clsMain(Reg, TestDb.Create(), "admin")
+        Using form As New frmLoginGstApi With {.ApiMode = "EWAY"}
+            form.Show()
+            Application.DoEvents()
+            Using server As New GstApiStandIn
+                Field(form, "txtUserName").Text = "ewayuser"
+                Field(form, "txtPassword").Text = "ewaypass"
+                Field(form, "txtRePassword").Text = "ewaypass"
+                Assert.Equal({"E-Way Setting Saved."}, Dialogs.Answer(AddressOf CType(Field(form, "btnSaveLoginDetails"), Button).PerformClick))
+                Assert.Equal({3}, server.GetJson("/api/AllowUser/" & Reg).Select(Function(t) CInt(t)))
             End Using
         End Using
     End Sub

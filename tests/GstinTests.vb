@@ -8,9 +8,9 @@ Public Class GstinTests
     End Sub
 
     <Fact>
-    Public Sub VerifyGSTNo_RejectsALowercaseCheckCharacter()
+    Public Sub VerifyGSTNo_ReadsALowercaseGstinAsItsCapitals()
         Assert.Equal("V"c, CommonMod.GenerateCheckSum("27AAPFU0939F1Z"))
-        Assert.False(CommonMod.VerifyGSTNo("27AAPFU0939F1Zv"))
+        Assert.True(CommonMod.VerifyGSTNo("27aapfu0939f1zv"))
     End Sub
 
     <Fact>

@@ -45,13 +45,28 @@ Public Class PmsDatabaseTests
     End Sub
 
     <Fact>
-    Public Sub EInvoiceCheck_StopsForAPeriodBeforeEInvoicingAndForBeforeDiscountPlans()
+    Public Sub EInvoiceCheck_StopsForAPeriodBeforeEInvoicingForBeforeDiscountPlansAndAtAFailingStep()
         Using form As frmGSTNew = Check("'101'", #9/1/2020#)
             Assert.Contains("E-INVOICE IS APPLICABLE FROM '01/10/2020'", clsMainM.returnData)
         End Using
         Using form As frmGSTNew = Check("'103'")
             Assert.Contains("'GST18BD'", clsMainM.returnData)
             Assert.Contains("'Before Discount' is used in all These Taxplans.", clsMainM.returnData)
+        End Using
+        Using form As frmGSTNew = Check("'101'", extraSql:="DELETE FROM company;")
+            Assert.StartsWith("   E-INVOICE CHECK FAILED: ", clsMainM.returnData)
+            Assert.Equal(clsMainM.returnData, form.lblProcess.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EInvoiceCheck_ReadsTaxStructureNamesWithASpaceOrADot()
+        Using form As frmGSTNew = Check("'101'", extraSql:="UPDATE taxplanstructure SET StructureName = 'Central Tax' WHERE gsttype = 2; UPDATE taxplanstructure SET StructureName = 'S.G.S.T' WHERE gsttype = 0;")
+            Assert.Equal("Ok", clsMainM.returnData)
+            Dim bill As DataRow = pmsMdlGSTReports.gsthsn.Tables("eInvoice Detail").Rows.Cast(Of DataRow).Single()
+            Assert.Equal({90.0, 90.0}, {bill("Cgst Amt"), bill("Sgst Amt")})
+            Dim item As DataRow = pmsMdlGSTReports.gsthsn.Tables("eInvoiceItems Detail").Rows.Cast(Of DataRow).Single()
+            Assert.Equal({90.0, 90.0}, {item("Cgst Amt (Rs)"), item("Sgst Amt(Rs)")})
         End Using
     End Sub
 
@@ -70,6 +85,9 @@ Public Class PmsDatabaseTests
         Dim pms As String = TestDb.Create()
         Assert.True(MR_PMSCheckTable("Sale_TaxAc", pms))
         Assert.False(MR_PMSCheckTable("Tout_TaxAc", pms))
+        pmsConnectionString = pms
+        Assert.Equal(1, pmsRunQuery("Update company Set city = 'Thane'"))
+        Assert.ThrowsAny(Of Exception)(Function() pmsRunQuery("Update company Set town = 'Thane'"))
         For Each db As String() In {({pms, "PMS"}), ({TestDb.Create("ALTER TABLE company ADD COLUMN UserId TEXT;"), "TMS"})}
             Using con As New OleDb.OleDbConnection(db(0))
                 con.Open()
@@ -79,12 +97,17 @@ Public Class PmsDatabaseTests
     End Sub
 
     <Fact>
-    Public Sub DeleteIrnForm_ShowsTheBillsIrn()
+    Public Sub DeleteIrnForm_ShowsTheBillsIrn_OrSaysItHasNone()
         Dim main As New clsMain("REG-001", TestDb.Create(), "admin")
         Using form As New FrmDeleteIRN
             form.Controls("LabelBillNo").Text = "101"
             form.Show()
             Assert.Equal("3b5c1f7e9d2a4c6b8e0f1a3c5e7b9d2f4a6c8e0b1d3f5a7c9e2b4d6f8a0c1e3b", form.Controls("LabelIrnNo").Text)
+        End Using
+        Using form As New FrmDeleteIRN
+            form.Controls("LabelBillNo").Text = "102"
+            Assert.Equal({"No IRN Found For Bill No 102."}, Dialogs.Answer(AddressOf form.Show))
+            Assert.False(form.Visible)
         End Using
     End Sub
 End Class

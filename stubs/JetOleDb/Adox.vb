@@ -7,12 +7,16 @@ Namespace ADODB
     <ComVisible(True), ProgId("ADODB.Connection")>
     Public Class Connection
         Public Property ConnectionString As String = ""
+        Private con As OleDb.OleDbConnection
 
         Public Sub Open(Optional connectionString As String = Nothing, Optional userID As Object = Nothing, Optional password As Object = Nothing, Optional options As Object = Nothing)
             If connectionString IsNot Nothing Then Me.ConnectionString = connectionString
-            Using con As New OleDb.OleDbConnection(Me.ConnectionString)
-                con.Open()
-            End Using
+            con = New OleDb.OleDbConnection(Me.ConnectionString)
+            con.Open()
+        End Sub
+
+        Public Sub Close()
+            con.Close()
         End Sub
     End Class
 End Namespace
