@@ -3,8 +3,8 @@
 -- DATETIME holding 'yyyy-MM-dd'.
 -- A *_TaxAc table holds, beside invno, pno1, batchno and prodpos, two columns per tax account
 -- (party.accounttype = 20): [<pcode>_<pname>] (the tax) and [<pcode>_ON_AMT_<pname>] (the amount it
--- is on), pname with '.' written '@' and its spaces dropped (pmsMdlGSTReports.5.vb); data that adds
--- a tax account adds its columns (ALTER TABLE … ADD COLUMN … REAL).
+-- is on), pname with '.' written '@' and its spaces dropped (pmsMdlGSTReports.TaxTableValidation.vb);
+-- data that adds a tax account adds its columns (ALTER TABLE … ADD COLUMN … REAL).
 CREATE TABLE company (name TEXT, address1 TEXT, address2 TEXT, city TEXT, pincode TEXT, statecode TEXT,
   Phone1 TEXT, Email TEXT, bstno TEXT, yearfrom DATETIME, yearto DATETIME);
 CREATE TABLE statemaster (statecode TEXT, statename TEXT);
