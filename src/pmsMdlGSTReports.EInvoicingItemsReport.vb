@@ -6,7 +6,7 @@ Partial Module pmsMdlGSTReports
         Dim lc As Integer, ic As Integer, icl As Integer, ic2 As Integer, ic1 As Integer, icz As Integer
         Dim tsqTax As String, tsq As String, prdptrvat As String, prdptr As String, acList As String, ar2p As String, aq2p As String, ar1p As String, aq1p As String
         Dim ExNilAll1 As String, ExNilHsn1 As String, ExAll1 As String, ExHsn1 As String, NilAll1 As String, NilHsn1 As String, NonGstAll1 As String, NonGstHsn1 As String
-        Dim strCNoP As String, strCplcode As String, strconsignortype As String, strcplcity As String, strcmscls As String
+        Dim cgstCol As String, sgstCol As String, igstCol As String, cessCol As String, adlCessCol As String
         Dim CMSOnAmt As String, onACamt As String, totsin As String, onAmtCol As String, pnm As String
         Dim CMSCGSTr As String, CMSSGSTr As String, CMSIGSTr As String, CMSCessr As String, CMSIGSTCond As String, CMSCessNonAdvalr As String
         Dim pcd As Long
@@ -148,11 +148,11 @@ Partial Module pmsMdlGSTReports
 
         If prjnm = "PMS" Then
 
-            strCNoP = "[CGST]"
-            strCplcode = "[SGST]"
-            strconsignortype = "[IGST]"
-            strcplcity = "[CESS]"
-            strcmscls = "[ADL CESS]"
+            cgstCol = "[CGST]"
+            sgstCol = "[SGST]"
+            igstCol = "[IGST]"
+            cessCol = "[CESS]"
+            adlCessCol = "[ADL CESS]"
             Dim tcgst As Long = 0, tsgst As Long = 0
 
             tsqTax = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
@@ -243,19 +243,19 @@ Partial Module pmsMdlGSTReports
                     Do Until icz > dtStkVaT.Rows.Count - 1
                         If Not IsDBNull(dtStkVaT.Rows(icz)("gsttype")) Then
                             If dtStkVaT.Rows(icz)("gsttype") = 0 Then
-                                strCplcode = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
+                                sgstCol = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtStkVaT.Rows(icz)("gsttype") = 2 Then
-                                strCNoP = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
+                                cgstCol = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtStkVaT.Rows(icz)("gsttype") = 1 Then
-                                strconsignortype = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
+                                igstCol = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtStkVaT.Rows(icz)("gsttype") = 4 Then
-                                strcplcity = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
+                                cessCol = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtStkVaT.Rows(icz)("gsttype") = 3 Then
-                                strcmscls = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
+                                adlCessCol = "[" & dtStkVaT.Rows(icz)("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                         End If
                         icz = icz + 1
@@ -263,39 +263,39 @@ Partial Module pmsMdlGSTReports
                 End If
 
                 If CMSCGSTr = "" Then
-                    CMSCGSTr = "0 AS " & strCNoP
-                    CGSTin = CStr(0)
+                    CMSCGSTr = "0 AS " & cgstCol
+                    CGSTin = "0"
                 Else
-                    CMSCGSTr = "(" & CMSCGSTr & ") AS " & strCNoP
-                    CGSTin = "SUM(" & strCNoP & ")"
+                    CMSCGSTr = "(" & CMSCGSTr & ") AS " & cgstCol
+                    CGSTin = "SUM(" & cgstCol & ")"
                 End If
                 If CMSSGSTr = "" Then
-                    CMSSGSTr = "0 AS " & strCplcode
-                    SGSTin = CStr(0)
+                    CMSSGSTr = "0 AS " & sgstCol
+                    SGSTin = "0"
                 Else
-                    CMSSGSTr = "(" & CMSSGSTr & ") AS " & strCplcode
-                    SGSTin = "SUM(" & strCplcode & ")"
+                    CMSSGSTr = "(" & CMSSGSTr & ") AS " & sgstCol
+                    SGSTin = "SUM(" & sgstCol & ")"
                 End If
                 If CMSIGSTr = "" Then
-                    CMSIGSTr = "0 AS " & strconsignortype
-                    IGSTin = CStr(0)
+                    CMSIGSTr = "0 AS " & igstCol
+                    IGSTin = "0"
                 Else
-                    CMSIGSTr = "(" & CMSIGSTr & ") AS " & strconsignortype
-                    IGSTin = "SUM(" & strconsignortype & ")"
+                    CMSIGSTr = "(" & CMSIGSTr & ") AS " & igstCol
+                    IGSTin = "SUM(" & igstCol & ")"
                 End If
                 If CMSCessr = "" Then
-                    CMSCessr = "0 AS " & strcplcity
-                    CESSin = CStr(0)
+                    CMSCessr = "0 AS " & cessCol
+                    CESSin = "0"
                 Else
-                    CMSCessr = "(" & CMSCessr & ") AS " & strcplcity
-                    CESSin = "SUM(" & strcplcity & ")"
+                    CMSCessr = "(" & CMSCessr & ") AS " & cessCol
+                    CESSin = "SUM(" & cessCol & ")"
                 End If
                 If CMSCessNonAdvalr = "" Then
-                    CMSCessNonAdvalr = "0 AS " & strcmscls
-                    CESSinst = CStr(0)
+                    CMSCessNonAdvalr = "0 AS " & adlCessCol
+                    CESSinst = "0"
                 Else
-                    CMSCessNonAdvalr = "(" & CMSCessNonAdvalr & ") AS " & strcmscls
-                    CESSinst = "SUM(" & strcmscls & ")"
+                    CMSCessNonAdvalr = "(" & CMSCessNonAdvalr & ") AS " & adlCessCol
+                    CESSinst = "SUM(" & adlCessCol & ")"
                 End If
                 CMSOnAmt = "(" & CMSOnAmt & ") AS " & onAmtCol
                 onACamt = "SUM(" & onAmtCol & ")"

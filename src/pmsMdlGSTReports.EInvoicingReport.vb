@@ -11,10 +11,10 @@ Partial Module pmsMdlGSTReports
         Dim taxSql As String, eInvSql As String
         Dim PPARTYSTR As String, PSTATESTR As String, PPLACESTR As String, PPARTYCODE As String, PSTATECODE As String, PPLACECODE As String, mEmpty_GSTIN_Invoices As String
         Dim Whr1 As String, Whr2 As String, vtypecondition As String, vtypev As String, casewhentaxIgst As String, casewhentaxigsteinv As String, casewhentaxAssVal As String, casewhentax As String
-        Dim tmstrg As String, tmstrg1 As String, tmstrg2 As String, tmstrg3 As String, adlcess As String
-        Dim mtstrg As String, Onamtsql As String, tstrg As String, mtstrg1 As String, tmstrx1 As String
-        Dim tmstrx2 As String, tmstrx As String, tmstrx3 As String, SStrgCESS As String, tcsstrg As String, NSStrgADLCESS As String
-        Dim Wlcode As Long
+        Dim cgstCol As String, sgstCol As String, igstCol As String, cessCol As String, adlCessCol As String
+        Dim onAmtSel As String, Onamtsql As String, taxSel As String, onAmtCol As String, pname As String
+        Dim cgstSel As String, sgstSel As String, igstSel As String, cessSel As String, igstCondition As String, adlCessSel As String
+        Dim pcode As Long
         Dim Cgstsql As String, Sgstsql As String, Igstsql As String, Cesssql As String, Cessnonadvaloremsql As String
         Dim ck As New DataTable
         Dim dbInvAmt As Double = 0.0
@@ -98,108 +98,108 @@ Partial Module pmsMdlGSTReports
         End If
 
         If prjnm = "PMS" Then
-            tmstrg = "[CGST]"
-            tmstrg1 = "[SGST]"
-            tmstrg2 = "[IGST]"
-            tmstrg3 = "[CESS]"
-            adlcess = "[ADL CESS]"
+            cgstCol = "[CGST]"
+            sgstCol = "[SGST]"
+            igstCol = "[IGST]"
+            cessCol = "[CESS]"
+            adlCessCol = "[ADL CESS]"
 
             'below is the query to know number of accounts for which GST percent is greater than 0, used to decide the amount condition
-            Dim IGSTCound As Long = 0
-            Dim Stcond As Long = 0
+            Dim cgstCount As Long = 0
+            Dim sgstCount As Long = 0
             taxSql = "select pname,pcode,percent,gsttype from(" &
                  "select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20)" & " order by pcode"
 
             dtp3 = pmsFillTable(taxSql, asCon)
             If dtp3.Rows.Count > 0 Then
                 drr = dtp3.Select("gsttype=2 and percent>0")
-                IGSTCound = drr.Length
+                cgstCount = drr.Length
                 drr = dtp3.Select("gsttype=0 and percent>0")
-                Stcond = drr.Length
+                sgstCount = drr.Length
 
                 'Preparing the string for tax amount condition i.e. iif(,,) in query
                 For i = 0 To dtp3.Rows.Count - 1
-                    tmstrx1 = dtp3.Rows(i).Item(0).ToString
-                    tmstrx1 = tmstrx1.Replace(".", "@").Replace(" ", "")
-                    Wlcode = CLng(Val(dtp3.Rows(i).Item(1).ToString))
+                    pname = dtp3.Rows(i).Item(0).ToString
+                    pname = pname.Replace(".", "@").Replace(" ", "")
+                    pcode = CLng(Val(dtp3.Rows(i).Item(1).ToString))
                     If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
                         'SGST
                         If dtp3.Rows(i).Item("gsttype") = 0 Then
-                            If tmstrx = "" Then
-                                tmstrx = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            If sgstSel = "" Then
+                                sgstSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             Else
-                                tmstrx = tmstrx & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                                sgstSel = sgstSel & "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             End If
                         End If
                         'CGST
                         If dtp3.Rows(i).Item("gsttype") = 2 Then
-                            If tmstrx2 = "" Then
-                                tmstrx2 = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            If cgstSel = "" Then
+                                cgstSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             Else
-                                tmstrx2 = tmstrx2 & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                                cgstSel = cgstSel & "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             End If
                         End If
                         'IGST
                         If dtp3.Rows(i).Item("gsttype") = 1 Then
-                            If tmstrx3 = "" Then
-                                tmstrx3 = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            If igstSel = "" Then
+                                igstSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             Else
-                                tmstrx3 = tmstrx3 & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                                igstSel = igstSel & "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             End If
-                            If tcsstrg = "" Then
-                                tcsstrg = "val(iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "])))>0"
+                            If igstCondition = "" Then
+                                igstCondition = "val(iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "])))>0"
                             Else
-                                tcsstrg = tcsstrg & " or val(iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "])))>0"
+                                igstCondition = igstCondition & " or val(iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "])))>0"
                             End If
                         End If
                         'Cess
                         If dtp3.Rows(i).Item("gsttype") = 4 Then
-                            If SStrgCESS = "" Then
-                                SStrgCESS = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            If cessSel = "" Then
+                                cessSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             Else
-                                SStrgCESS = SStrgCESS & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                                cessSel = cessSel & "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             End If
                         End If
                         'Additional cess
                         If dtp3.Rows(i).Item("gsttype") = 3 Then
-                            If NSStrgADLCESS = "" Then
-                                NSStrgADLCESS = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                            If adlCessSel = "" Then
+                                adlCessSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             Else
-                                NSStrgADLCESS = NSStrgADLCESS & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                                adlCessSel = adlCessSel & "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                             End If
                         End If
                     End If
 
-                    mtstrg1 = "[ON AMT(T)]"
+                    onAmtCol = "[ON AMT(T)]"
                     'condition checking for amount to be used in query
-                    If mtstrg = "" Then
-                        tstrg = "iif(SUM([" & Wlcode & "_" & tmstrx1 & "])is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                    If onAmtSel = "" Then
+                        taxSel = "iif(SUM([" & pcode & "_" & pname & "])is null,0,SUM([" & pcode & "_" & pname & "]))"
                         If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
-                            If dtp3.Rows(i).Item("gsttype") = 2 Or dtp3.Rows(i).Item("gsttype") = 1 Or (IGSTCound = 0 And Stcond >= 1) Then
+                            If dtp3.Rows(i).Item("gsttype") = 2 Or dtp3.Rows(i).Item("gsttype") = 1 Or (cgstCount = 0 And sgstCount >= 1) Then
                                 'query for amount
-                                mtstrg = "iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                                onAmtSel = "iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                             Else
                                 If Val(dtp3.Rows(i).Item("gsttype").ToString) = 0 And Val(dtp3.Rows(i).Item("percent").ToString) = 0 Then
                                     'query for amount
-                                    mtstrg = "iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                                    onAmtSel = "iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                                 End If
                             End If
                         Else
                             'query for amount
-                            mtstrg = "iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                            onAmtSel = "iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                         End If
                     Else
-                        tstrg = tstrg & "+iif(SUM([" & Wlcode & "_" & tmstrx1 & "])is null,0,SUM([" & Wlcode & "_" & tmstrx1 & "]))"
+                        taxSel = taxSel & "+iif(SUM([" & pcode & "_" & pname & "])is null,0,SUM([" & pcode & "_" & pname & "]))"
                         If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
-                            If dtp3.Rows(i).Item("gsttype") = 2 Or dtp3.Rows(i).Item("gsttype") = 1 Or (IGSTCound = 0 And Stcond >= 1) Then
-                                mtstrg = mtstrg & "+iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                            If dtp3.Rows(i).Item("gsttype") = 2 Or dtp3.Rows(i).Item("gsttype") = 1 Or (cgstCount = 0 And sgstCount >= 1) Then
+                                onAmtSel = onAmtSel & "+iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                             Else
                                 If Val(dtp3.Rows(i).Item("gsttype").ToString) = 0 And Val(dtp3.Rows(i).Item("percent").ToString) = 0 Then
-                                    mtstrg = mtstrg & "+iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                                    onAmtSel = onAmtSel & "+iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                                 End If
                             End If
                         Else
-                            mtstrg = mtstrg & "+iif(SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]) is null,0,SUM([" & Wlcode & "_ON_AMT_" & tmstrx1 & "]))"
+                            onAmtSel = onAmtSel & "+iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                         End If
                     End If
                 Next
@@ -210,72 +210,72 @@ Partial Module pmsMdlGSTReports
                     For i = 0 To dtp3.Rows.Count - 1
                         If IsDBNull(dtp3.Rows(i).Item("gsttype")) = False Then
                             If dtp3.Rows(i).Item("gsttype") = 0 Then
-                                tmstrg1 = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
+                                sgstCol = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtp3.Rows(i).Item("gsttype") = 2 Then
-                                tmstrg = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
+                                cgstCol = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtp3.Rows(i).Item("gsttype") = 1 Then
-                                tmstrg2 = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
+                                igstCol = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtp3.Rows(i).Item("gsttype") = 4 Then
-                                tmstrg3 = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
+                                cessCol = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                             If dtp3.Rows(i).Item("gsttype") = 3 Then
-                                adlcess = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
+                                adlCessCol = "[" & dtp3.Rows(i).Item("StructureName").ToString.Replace(".", "@") & "]"
                             End If
                         End If
                     Next
                 End If
 
-                If tmstrx2 = "" Then
-                    tmstrx2 = "0 AS " & tmstrg
+                If cgstSel = "" Then
+                    cgstSel = "0 AS " & cgstCol
                     Cgstsql = 0
                 Else
-                    tmstrx2 = "(" & tmstrx2 & ") AS " & tmstrg
-                    Cgstsql = "SUM(" & tmstrg & ")"
+                    cgstSel = "(" & cgstSel & ") AS " & cgstCol
+                    Cgstsql = "SUM(" & cgstCol & ")"
                 End If
 
-                If tmstrx = "" Then
-                    tmstrx = "0 AS " & tmstrg1
+                If sgstSel = "" Then
+                    sgstSel = "0 AS " & sgstCol
                     Sgstsql = 0
                 Else
-                    tmstrx = "(" & tmstrx & ") AS " & tmstrg1
-                    Sgstsql = "SUM(" & tmstrg1 & ")"
+                    sgstSel = "(" & sgstSel & ") AS " & sgstCol
+                    Sgstsql = "SUM(" & sgstCol & ")"
                 End If
 
-                If tmstrx3 = "" Then
-                    tmstrx3 = "0 AS " & tmstrg2
+                If igstSel = "" Then
+                    igstSel = "0 AS " & igstCol
                     Igstsql = 0
                 Else
-                    tmstrx3 = "(" & tmstrx3 & ") AS " & tmstrg2
-                    Igstsql = "SUM(" & tmstrg2 & ")"
+                    igstSel = "(" & igstSel & ") AS " & igstCol
+                    Igstsql = "SUM(" & igstCol & ")"
                 End If
 
-                If SStrgCESS = "" Then
-                    SStrgCESS = "0 AS " & tmstrg3
+                If cessSel = "" Then
+                    cessSel = "0 AS " & cessCol
                     Cesssql = 0
                 Else
-                    SStrgCESS = "(" & SStrgCESS & ") AS " & tmstrg3
-                    Cesssql = "SUM(" & tmstrg3 & ")"
+                    cessSel = "(" & cessSel & ") AS " & cessCol
+                    Cesssql = "SUM(" & cessCol & ")"
                 End If
 
-                If NSStrgADLCESS = "" Then
-                    NSStrgADLCESS = "0 AS " & adlcess
+                If adlCessSel = "" Then
+                    adlCessSel = "0 AS " & adlCessCol
                     Cessnonadvaloremsql = 0
                 Else
-                    NSStrgADLCESS = "(" & NSStrgADLCESS & ") AS " & adlcess
-                    Cessnonadvaloremsql = "SUM(" & adlcess & ")"
+                    adlCessSel = "(" & adlCessSel & ") AS " & adlCessCol
+                    Cessnonadvaloremsql = "SUM(" & adlCessCol & ")"
                 End If
 
-                mtstrg = "(" & mtstrg & ") AS " & mtstrg1
-                Onamtsql = "SUM(" & mtstrg1 & ")"
+                onAmtSel = "(" & onAmtSel & ") AS " & onAmtCol
+                Onamtsql = "SUM(" & onAmtCol & ")"
                 'with no IGST account, IGST on intra-state supply is never used
-                If tcsstrg = "" Then tcsstrg = "1=0"
+                If igstCondition = "" Then igstCondition = "1=0"
             End If
 
             eInvSql = ""
-            eInvSql = "Select [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Invoice Number] as [Document Number *],Format([Invoice date],'dd/MM/yyyy') as [Document Date (DD/MM/YYYY) *],[Buyer GSTIN *] ,[Buyer Legal Name *],'' as [Buyer Trade Name ],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer State *],[Buyer Phone Number],[Buyer Email Id],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], [Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],SUM([Taxable Value5]) AS [Total Taxable value *],SUM([State/UT Tax5]) AS [Sgst Amt],SUM([Central Tax5]) AS [Cgst Amt],SUM([Integrated Tax5]) AS [Igst Amt],(SUM([Cess Amount5])+sum([Cess Non Adval Amount5])) AS [Cess Amt], SUM([State Cess Amt5]) AS [State Cess Amt],[Discount],[Other charges],[Round off], [Total Invoice value *],'' as [Shipping Bill No],'' as [Shipping Bill Dt],'' as [Port],'No' as [Supplier Refund],'' as [Foreign Currency],'' as [Country Code],0 as [Export Duty Amount],[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type],seriesname,csno , invdate from( Select [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer Email Id],[Buyer Phone Number],[Buyer State *],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], [Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],iif(afterbefore=2,sale.prodwisediscount,0) as[Discount],[Other charges],[Round off],bstno as [Buyer GSTIN *] ,PartyName as [Buyer Legal Name *],invno as [Invoice Number],Format(invdate,'dd/MM/yyyy') as [Invoice date], gross as [Total Invoice value *],STATECODE & ' - ' & StateName as [Place Of Supply],iif(mrsql4.GSTTYPE=0,2,mrsql4.GSTTYPE) as [Ratetype],mrsql4.taxwprcnt as [Rate5], iif(mrsql4.GSTTYPE=0 or mrsql4.GSTTYPE=1," & Onamtsql & ",0) as [Taxable Value5],iif(mrsql4.GSTTYPE=1," & Igstsql & ",0) as [Integrated Tax5], iif(mrsql4.GSTTYPE=2," & Cgstsql & ",0) as [Central Tax5], iif(mrsql4.GSTTYPE=0," & Sgstsql & ",0) as [State/UT Tax5], iif(mrsql4.GSTTYPE=4," & Cesssql & ",0) as [Cess Amount5],iif(mrsql4.GSTTYPE=3," & Cessnonadvaloremsql & ",0) AS [Cess Non Adval Amount5], 0 as [State Cess Amt5],[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type],seriesname,csno , invdate from(  Select distinct 'B2B' AS [Supply Type code *],'No' AS [Reverse Charge],'' AS [e-Comm GSTIN],iif((Party.STATECODE = '" & STCCode & "') AND (" & tcsstrg & "),'Yes','No') as [Igst On Intra],  " &
+            eInvSql = "Select [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Invoice Number] as [Document Number *],Format([Invoice date],'dd/MM/yyyy') as [Document Date (DD/MM/YYYY) *],[Buyer GSTIN *] ,[Buyer Legal Name *],'' as [Buyer Trade Name ],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer State *],[Buyer Phone Number],[Buyer Email Id],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], [Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],SUM([Taxable Value5]) AS [Total Taxable value *],SUM([State/UT Tax5]) AS [Sgst Amt],SUM([Central Tax5]) AS [Cgst Amt],SUM([Integrated Tax5]) AS [Igst Amt],(SUM([Cess Amount5])+sum([Cess Non Adval Amount5])) AS [Cess Amt], SUM([State Cess Amt5]) AS [State Cess Amt],[Discount],[Other charges],[Round off], [Total Invoice value *],'' as [Shipping Bill No],'' as [Shipping Bill Dt],'' as [Port],'No' as [Supplier Refund],'' as [Foreign Currency],'' as [Country Code],0 as [Export Duty Amount],[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type],seriesname,csno , invdate from( Select [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer Email Id],[Buyer Phone Number],[Buyer State *],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], [Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],iif(afterbefore=2,sale.prodwisediscount,0) as[Discount],[Other charges],[Round off],bstno as [Buyer GSTIN *] ,PartyName as [Buyer Legal Name *],invno as [Invoice Number],Format(invdate,'dd/MM/yyyy') as [Invoice date], gross as [Total Invoice value *],STATECODE & ' - ' & StateName as [Place Of Supply],iif(mrsql4.GSTTYPE=0,2,mrsql4.GSTTYPE) as [Ratetype],mrsql4.taxwprcnt as [Rate5], iif(mrsql4.GSTTYPE=0 or mrsql4.GSTTYPE=1," & Onamtsql & ",0) as [Taxable Value5],iif(mrsql4.GSTTYPE=1," & Igstsql & ",0) as [Integrated Tax5], iif(mrsql4.GSTTYPE=2," & Cgstsql & ",0) as [Central Tax5], iif(mrsql4.GSTTYPE=0," & Sgstsql & ",0) as [State/UT Tax5], iif(mrsql4.GSTTYPE=4," & Cesssql & ",0) as [Cess Amount5],iif(mrsql4.GSTTYPE=3," & Cessnonadvaloremsql & ",0) AS [Cess Non Adval Amount5], 0 as [State Cess Amt5],[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type],seriesname,csno , invdate from(  Select distinct 'B2B' AS [Supply Type code *],'No' AS [Reverse Charge],'' AS [e-Comm GSTIN],iif((Party.STATECODE = '" & STCCode & "') AND (" & igstCondition & "),'Yes','No') as [Igst On Intra],  " &
                 " 'Tax Invoice' as [Document Type *],iif(sale.STATECODESUPPLY is null or sale.STATECODESUPPLY ='',StateMaster.StateName,state2.StateName) as [Buyer POS *],party.address1 as [Buyer Addr1 *],party.address2 as [Buyer Addr2],party.city as [Buyer Location *],party.pincode as [Buyer Pin Code],party.email as [Buyer Email Id],party.phone1 as [Buyer Phone Number],StateMaster.StateName as [Buyer State *]," & CBnm & " as [Dispatch Name]," & CAddr1 & " as [Dispatch Addr1]," & CAddr2 & " as [Dispatch Addr2]," & CCity & " as [Dispatch Location]," & CPcode & " as [Dispatch Pin Code]," & CStateName & " as [Dispatch State], " &
                 " party.bstno as [Shipping GSTIN],party.pname as [Shipping Legal Name],'' as [Shipping Trade Name], " &
                 " IIf(sale.SUPDELIVERYISSAME = 1 OR ((sale.SUPDELIVERYISSAME IS NULL or sale.SUPDELIVERYISSAME=0) AND ((sale.ADDRESSOFDELIVERY IS NULL OR sale.ADDRESSOFDELIVERY='') AND (sale.PLACEOFDELIVERY IS NULL OR sale.PLACEOFDELIVERY='') AND (sale.DELIVERYSTATE IS NULL OR sale.DELIVERYSTATE='') AND (SALE.Deliverypincode is null or SALE.Deliverypincode=''))),party.address1,sale.ADDRESSOFDELIVERY) as [Shipping Addr1], " &
@@ -284,7 +284,7 @@ Partial Module pmsMdlGSTReports
                 " iif(sale.SUPDELIVERYISSAME = 1 Or ((sale.SUPDELIVERYISSAME Is NULL Or sale.SUPDELIVERYISSAME=0) And ((sale.ADDRESSOFDELIVERY Is NULL Or sale.ADDRESSOFDELIVERY='') AND (sale.PLACEOFDELIVERY IS NULL OR sale.PLACEOFDELIVERY='') AND (sale.DELIVERYSTATE IS NULL OR sale.DELIVERYSTATE='') AND (SALE.Deliverypincode is null or SALE.Deliverypincode=''))),party.pincode,SALE.Deliverypincode) as [Shipping Pin Code],  " &
                 " iif(sale.SUPDELIVERYISSAME = 1 OR ((sale.SUPDELIVERYISSAME IS NULL or sale.SUPDELIVERYISSAME=0) AND ((sale.ADDRESSOFDELIVERY IS NULL OR sale.ADDRESSOFDELIVERY='') AND (sale.PLACEOFDELIVERY IS NULL OR sale.PLACEOFDELIVERY='') AND (sale.DELIVERYSTATE IS NULL OR sale.DELIVERYSTATE='') AND (SALE.Deliverypincode is null or SALE.Deliverypincode=''))),StateMaster.StateName,state1.StateName) as [Shipping State], " &
                 " sale.prodwisediscount,(sale.frieght+sale.Otheradj) as [Other charges],sale.roundedoff as [Round off],'S' as doctype,sale.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE,StateMaster.StateName, sale.gross,product.pno1 as ProductCode,  product.pname as ProductName,SALEDETAIL.TAXPER , " &
-                " sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno,saledetail.quantity," & mtstrg & "," & tmstrx2 & "," & tmstrx & "," & tmstrx3 & "," & SStrgCESS & "," & NSStrgADLCESS & ",TransportMaster.transId AS [Trans ID],sale.transport as [Trans Name],IIF(sale.TransModeNo=1,'Road',IIF(sale.TransModeNo=2,'Rail',IIF(sale.TransModeNo=3,'Air',IIF(sale.TransModeNo=4,'Ship','')))) AS [Trans Mode],sale.PartyDistanceInKM as [Distance],sale.lrno as [Trans Doc No],sale.lrdate as [Trans Doc Date],sale.VehicleNo as [Vehicle No],iif(sale.lrno is null or sale.lrno='','','Regular') as [Vehicle Type] from (((((((" &
+                " sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno,saledetail.quantity," & onAmtSel & "," & cgstSel & "," & sgstSel & "," & igstSel & "," & cessSel & "," & adlCessSel & ",TransportMaster.transId AS [Trans ID],sale.transport as [Trans Name],IIF(sale.TransModeNo=1,'Road',IIF(sale.TransModeNo=2,'Rail',IIF(sale.TransModeNo=3,'Air',IIF(sale.TransModeNo=4,'Ship','')))) AS [Trans Mode],sale.PartyDistanceInKM as [Distance],sale.lrno as [Trans Doc No],sale.lrdate as [Trans Doc Date],sale.VehicleNo as [Vehicle No],iif(sale.lrno is null or sale.lrno='','','Regular') as [Vehicle Type] from (((((((" &
                 " sale left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
                 " left JOIN SALEDETAIL ON (SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos))) " &
                 " left join product on Saledetail.pno1=product.pno1)LEFT JOIN TransportMaster on ltrim(rtrim(sale.Transport))=ltrim(rtrim(TransportMaster.Transportname)))LEFT JOIN statemaster as state1 on sale.DELIVERYSTATE=state1.statecode)LEFT JOIN statemaster as state2 on sale.STATECODESUPPLY=state2.statecode where party.bstno <>'' and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and saledetail.quantity > 0  and sale.invno in (" & bill_no & ") " &

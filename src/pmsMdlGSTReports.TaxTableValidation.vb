@@ -23,9 +23,9 @@ Partial Module pmsMdlGSTReports
         Dim CAmntField, SAmntField, IAmntField, CSAMNT As String
         Dim afield, grstotal, taxsel, ONAMNT As String
         Dim pname As String
-        Dim ssel, cssel, bcode, gstin As String
-        Dim pcode, igstType, sgstCGSTType As Long
-        Dim sCmnSql1, sCmnSql2, StrFld, sCmnSql3 As String
+        Dim cgstSel, sgstSel, igstSel, cessSel As String
+        Dim pcode, cgstCount, sgstCount As Long
+        Dim Cgstsql, Sgstsql, Igstsql, Cesssql As String
         Dim xTableInfo = New DataTable
         Dim xTableTransInfo = New DataTable
         Dim totalvalue As Double = 0
@@ -68,8 +68,8 @@ Partial Module pmsMdlGSTReports
         SAmntField = "[SGST]"
         IAmntField = "[IGST]"
         CSAMNT = "[CESS]"
-        igstType = 0
-        sgstCGSTType = 0
+        cgstCount = 0
+        sgstCount = 0
         ' Lists the tax accounts (accounttype 20) with their plan percent and structure gsttype.
         ' The left joins keep accounts that have no plan or structure, with a null percent or
         ' gsttype. Ordering by pcode keeps the built column expressions in a stable order.
@@ -79,9 +79,9 @@ Partial Module pmsMdlGSTReports
             ' These counts decide, for every account below, whether its ON_AMT column counts
             ' toward the taxable value.
             drow = bDt.Select("gsttype=2 and percent>0")
-            igstType = drow.Length
+            cgstCount = drow.Length
             drow = bDt.Select("gsttype=0 and percent>0")
-            sgstCGSTType = drow.Length
+            sgstCount = drow.Length
 
             For ih = 0 To bDt.Rows.Count - 1 Step 1
                 pname = bDt.Rows(ih).Item("pname").ToString
@@ -93,35 +93,35 @@ Partial Module pmsMdlGSTReports
                 ' A non-numeric pcode becomes 0 through Val.
                 pcode = CLng(Val(bDt.Rows(ih).Item("pcode").ToString))
                 If IsDBNull(bDt.Rows(ih).Item("gsttype")) = False Then
-                    ' Buckets by gsttype: 0 goes to cssel (State/UT), 2 to ssel (Central), 1 to
-                    ' bcode (Integrated) and 4 to gstin (Cess). A null SUM is replaced with 0 so
+                    ' Buckets by gsttype: 0 goes to sgstSel (State/UT), 2 to cgstSel (Central), 1 to
+                    ' igstSel (Integrated) and 4 to cessSel (Cess). A null SUM is replaced with 0 so
                     ' that one empty column does not make the whole added-up expression null.
                     If bDt.Rows(ih).Item("gsttype") = 0 Then
-                        If cssel = "" Then
-                            cssel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
+                        If sgstSel = "" Then
+                            sgstSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                         Else
-                            cssel = cssel + "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
+                            sgstSel = sgstSel + "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                         End If
                     End If
                     If bDt.Rows(ih).Item("gsttype") = 2 Then
-                        If ssel = "" Then
-                            ssel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
+                        If cgstSel = "" Then
+                            cgstSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                         Else
-                            ssel = ssel + "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
+                            cgstSel = cgstSel + "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                         End If
                     End If
                     If bDt.Rows(ih).Item("gsttype") = 1 Then
-                        If bcode = "" Then
-                            bcode = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
+                        If igstSel = "" Then
+                            igstSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                         Else
-                            bcode = bcode + "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
+                            igstSel = igstSel + "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                         End If
                     End If
                     If bDt.Rows(ih).Item("gsttype") = 4 Then
-                        If gstin = "" Then
-                            gstin = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
+                        If cessSel = "" Then
+                            cessSel = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                         Else
-                            gstin = gstin + "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
+                            cessSel = cessSel + "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                         End If
                     End If
                 End If
@@ -135,7 +135,7 @@ Partial Module pmsMdlGSTReports
                         ' counted when no gsttype-2 account has a positive percent but at least
                         ' one gsttype-0 account does. Otherwise gsttype 0 counts only at percent
                         ' 0, and gsttype 4 is left out.
-                        If (bDt.Rows(ih).Item("gsttype") = 2 Or bDt.Rows(ih).Item("gsttype") = 1 Or (igstType = 0 And sgstCGSTType >= 1)) Then
+                        If (bDt.Rows(ih).Item("gsttype") = 2 Or bDt.Rows(ih).Item("gsttype") = 1 Or (cgstCount = 0 And sgstCount >= 1)) Then
                             afield = "iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                         Else
                             If (Val(bDt.Rows(ih).Item("gsttype").ToString) = 0 And Val(bDt.Rows(ih).Item("percent").ToString) = 0) Then
@@ -149,7 +149,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     taxsel = taxsel + "+iif(SUM([" & pcode & "_" & pname & "])is null,0,SUM([" & pcode & "_" & pname & "]))"
                     If IsDBNull(bDt.Rows(ih).Item("gsttype")) = False Then
-                        If (bDt.Rows(ih).Item("gsttype") = 2 Or bDt.Rows(ih).Item("gsttype") = 1 Or (igstType = 0 And sgstCGSTType >= 1)) Then
+                        If (bDt.Rows(ih).Item("gsttype") = 2 Or bDt.Rows(ih).Item("gsttype") = 1 Or (cgstCount = 0 And sgstCount >= 1)) Then
                             afield = afield + "+iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                         Else
                             If (Val(bDt.Rows(ih).Item("gsttype").ToString) = 0 And Val(bDt.Rows(ih).Item("percent").ToString) = 0) Then
@@ -188,33 +188,33 @@ Partial Module pmsMdlGSTReports
 
             ' With no account of a type, the column is the constant 0 and the outer term is the
             ' literal "0". This keeps the [Total Value] sum well-formed.
-            If ssel = "" Then
-                ssel = "0 AS " & CAmntField
-                sCmnSql1 = 0
+            If cgstSel = "" Then
+                cgstSel = "0 AS " & CAmntField
+                Cgstsql = 0
             Else
-                ssel = "(" & ssel & ") AS " & CAmntField
-                sCmnSql1 = "SUM(" & CAmntField & ")"
+                cgstSel = "(" & cgstSel & ") AS " & CAmntField
+                Cgstsql = "SUM(" & CAmntField & ")"
             End If
-            If cssel = "" Then
-                cssel = "0 AS " & SAmntField
-                sCmnSql2 = 0
+            If sgstSel = "" Then
+                sgstSel = "0 AS " & SAmntField
+                Sgstsql = 0
             Else
-                cssel = "(" & cssel & ") AS " & SAmntField
-                sCmnSql2 = "SUM(" & SAmntField & ")"
+                sgstSel = "(" & sgstSel & ") AS " & SAmntField
+                Sgstsql = "SUM(" & SAmntField & ")"
             End If
-            If bcode = "" Then
-                bcode = "0 AS " & IAmntField
-                StrFld = 0
+            If igstSel = "" Then
+                igstSel = "0 AS " & IAmntField
+                Igstsql = 0
             Else
-                bcode = "(" & bcode & ") AS " & IAmntField
-                StrFld = "SUM(" & IAmntField & ")"
+                igstSel = "(" & igstSel & ") AS " & IAmntField
+                Igstsql = "SUM(" & IAmntField & ")"
             End If
-            If gstin = "" Then
-                gstin = "0 AS " & CSAMNT
-                sCmnSql3 = 0
+            If cessSel = "" Then
+                cessSel = "0 AS " & CSAMNT
+                Cesssql = 0
             Else
-                gstin = "(" & gstin & ") AS " & CSAMNT
-                sCmnSql3 = "SUM(" & CSAMNT & ")"
+                cessSel = "(" & cessSel & ") AS " & CSAMNT
+                Cesssql = "SUM(" & CSAMNT & ")"
             End If
             afield = "(" & afield & ") AS " & ONAMNT
             ' Taxable Value is the sum of the ON_AMT alias per outer group.
@@ -234,19 +234,19 @@ Partial Module pmsMdlGSTReports
             ' invoice and rate. Applicable % is 100 minus LessPerOnAmt when that is positive: 35
             ' gives 65. Date literals inside # are read month-first by Access SQL, hence
             ' MM/dd/yyyy.
-            asSql = "Select bstno as [GSTIN/UIN of Recipient] ,PartyName as [Receiver Name],invno as [Invoice Number],Format(invdate,'dd-MMM-yy') as [Invoice date], gross as [Invoice Value],STATECODE & ' - ' & StateName as [Place Of Supply],'N' as [Reverse Charge],iif(val(FIRST(lponamt))>0,(100-FIRST(lponamt)),'') as [Applicable % of Tax Rate],iif(SEZTYPE=0 or SEZTYPE=4 or SEZTYPE is NULL,'Regular',iif(SEZTYPE=1,'SEZ supplies with payment',iif(SEZTYPE=2,'SEZ supplies without payment',iif(SEZTYPE=3,'Deemed Exp',iif(SEZTYPE=5,'Intra-State supplies attracting IGST','Regular'))))) as [Invoice Type],'' as [E-Commerce GSTIN],mrsql4.taxwprcnt as [Rate], " & grstotal & " + " & StrFld & " + " & sCmnSql1 & " + " & sCmnSql2 & " + " & sCmnSql3 & " AS [Total Value] , " & grstotal & " as [Taxable Value], " & StrFld & " as [Integrated Tax Amount], " & sCmnSql1 & " as [Central Tax Amount], " & sCmnSql2 & " as [State/UT Tax Amount], " & sCmnSql3 & " as [Cess Amount] from( select * from (  Select distinct 'S' as doctype,sale.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, sale.gross,product.pno1 as ProductCode, " & " product.pname as ProductName, " & " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " & " saledetail.quantity," & afield & "," & ssel & "," & cssel & "," & bcode & "," & gstin & " from (((( sale left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN SALEDETAIL ON (SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos)))  left join product on Saledetail.pno1=product.pno1" & " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  " & " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, sale.gross,product.pno1, " & " Product.pname ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " & " saledetail.quantity , " & " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet" & ") where  (gstProdCategory=1 or gstProdCategory=0 or gstProdCategory is null ) AND quantity > 0   " & " ) as mrsql3 " & " left join (select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt from (" & " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2),taxplan.percent,0) as txpercnt " & " ,party.pname as tx, " & " taxplanstructure.GSTTYPE from ( " & " taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)" & " group by taxname) as mrsql4 on mrsql3.taxper=mrsql4.taxname group by bstno , " & " PartyName,invdate,invno, STATECODE,SEZTYPE, " & " StateName, gross,mrsql4.taxwprcnt,seriesname,csno order by invdate,seriesname,csno,mrsql4.taxwprcnt"
+            asSql = "Select bstno as [GSTIN/UIN of Recipient] ,PartyName as [Receiver Name],invno as [Invoice Number],Format(invdate,'dd-MMM-yy') as [Invoice date], gross as [Invoice Value],STATECODE & ' - ' & StateName as [Place Of Supply],'N' as [Reverse Charge],iif(val(FIRST(lponamt))>0,(100-FIRST(lponamt)),'') as [Applicable % of Tax Rate],iif(SEZTYPE=0 or SEZTYPE=4 or SEZTYPE is NULL,'Regular',iif(SEZTYPE=1,'SEZ supplies with payment',iif(SEZTYPE=2,'SEZ supplies without payment',iif(SEZTYPE=3,'Deemed Exp',iif(SEZTYPE=5,'Intra-State supplies attracting IGST','Regular'))))) as [Invoice Type],'' as [E-Commerce GSTIN],mrsql4.taxwprcnt as [Rate], " & grstotal & " + " & Igstsql & " + " & Cgstsql & " + " & Sgstsql & " + " & Cesssql & " AS [Total Value] , " & grstotal & " as [Taxable Value], " & Igstsql & " as [Integrated Tax Amount], " & Cgstsql & " as [Central Tax Amount], " & Sgstsql & " as [State/UT Tax Amount], " & Cesssql & " as [Cess Amount] from( select * from (  Select distinct 'S' as doctype,sale.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, sale.gross,product.pno1 as ProductCode, " & " product.pname as ProductName, " & " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " & " saledetail.quantity," & afield & "," & cgstSel & "," & sgstSel & "," & igstSel & "," & cessSel & " from (((( sale left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN SALEDETAIL ON (SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos)))  left join product on Saledetail.pno1=product.pno1" & " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  " & " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, sale.gross,product.pno1, " & " Product.pname ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " & " saledetail.quantity , " & " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet" & ") where  (gstProdCategory=1 or gstProdCategory=0 or gstProdCategory is null ) AND quantity > 0   " & " ) as mrsql3 " & " left join (select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt from (" & " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2),taxplan.percent,0) as txpercnt " & " ,party.pname as tx, " & " taxplanstructure.GSTTYPE from ( " & " taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)" & " group by taxname) as mrsql4 on mrsql3.taxper=mrsql4.taxname group by bstno , " & " PartyName,invdate,invno, STATECODE,SEZTYPE, " & " StateName, gross,mrsql4.taxwprcnt,seriesname,csno order by invdate,seriesname,csno,mrsql4.taxwprcnt"
 
         ElseIf invType = "CREDIT" Or invType = "CREDIT NOTE" Then
 
             ' Same shape as the sale query, on the Credit tables. creditno is the invoice number,
             ' and taxtype links to the rate.
-            asSql = "Select bstno as [GSTIN/UIN of Recipient] ,PartyName as [Receiver Name],creditno as [Invoice Number],Format(creditdate,'dd-MMM-yy') as [Invoice date], gross as [Invoice Value],STATECODE & ' - ' & StateName as [Place Of Supply],'N' as [Reverse Charge],iif(val(FIRST(lponamt))>0,(100-FIRST(lponamt)),'') as [Applicable % of Tax Rate],iif(SEZTYPE=0 or SEZTYPE=4 or SEZTYPE is NULL,'Regular',iif(SEZTYPE=1,'SEZ supplies with payment',iif(SEZTYPE=2,'SEZ supplies without payment',iif(SEZTYPE=3,'Deemed Exp',iif(SEZTYPE=5,'Intra-State supplies attracting IGST','Regular'))))) as [Invoice Type],'' as [E-Commerce GSTIN],mrsql4.taxwprcnt as [Rate], " & grstotal & " + " & StrFld & " + " & sCmnSql1 & " + " & sCmnSql2 & " + " & sCmnSql3 & " AS [Total Value] , " & grstotal & " as [Taxable Value], " & StrFld & " as [Integrated Tax Amount], " & sCmnSql1 & " as [Central Tax Amount], " & sCmnSql2 & " as [State/UT Tax Amount], " & sCmnSql3 & " as [Cess Amount] from( select * from (  Select distinct 'S' as doctype,Credit.creditno,Credit.seriesname,Credit.csno , Credit.creditdate, Credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, Credit.gross,product.pno1 as ProductCode, " & " product.pname as ProductName, " & " CreditDETAIL.taxtype ,Credit_taxac.prodpos,Creditdetail.productpos,product.gstProdCategory, Creditdetail.batchno, " & " Creditdetail.quantity," & afield & "," & ssel & "," & cssel & "," & bcode & "," & gstin & " from (((( Credit left join Credit_TaxAc on Credit.creditno=Credit_TaxAc.invno )left join party on Credit.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN CreditDETAIL ON (Credit_TAXaC.INVNO=CreditDETAIL.creditno AND Credit_TAXaC.PNO1=CreditDETAIL.PNO1 AND Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO and iif(Credit_taxac.prodpos is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos is null,0,Creditdetail.productpos)))  left join product on Creditdetail.pno1=product.pno1" & " where Credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  " & " group by Credit.creditno,Credit.seriesname,Credit.csno , Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, Credit.gross,product.pno1, " & " Product.pname ,CreditDETAIL.taxtype ,Credit_taxac.prodpos,Creditdetail.productpos,product.gstProdCategory, Creditdetail.batchno, " & " Creditdetail.quantity , " & " Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.prodtax, Creditdetail.discount" & ") where  (gstProdCategory=1 or gstProdCategory=0 or gstProdCategory is null ) AND quantity > 0   " & " ) as mrsql3 " & " left join (select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt from (" & " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2),taxplan.percent,0) as txpercnt " & " ,party.pname as tx, " & " taxplanstructure.GSTTYPE from ( " & " taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)" & " group by taxname) as mrsql4 on mrsql3.taxtype=mrsql4.taxname group by bstno , " & " PartyName,creditdate,creditno, STATECODE,SEZTYPE, " & " StateName, gross,mrsql4.taxwprcnt,seriesname,csno order by creditdate,seriesname,csno,mrsql4.taxwprcnt"
+            asSql = "Select bstno as [GSTIN/UIN of Recipient] ,PartyName as [Receiver Name],creditno as [Invoice Number],Format(creditdate,'dd-MMM-yy') as [Invoice date], gross as [Invoice Value],STATECODE & ' - ' & StateName as [Place Of Supply],'N' as [Reverse Charge],iif(val(FIRST(lponamt))>0,(100-FIRST(lponamt)),'') as [Applicable % of Tax Rate],iif(SEZTYPE=0 or SEZTYPE=4 or SEZTYPE is NULL,'Regular',iif(SEZTYPE=1,'SEZ supplies with payment',iif(SEZTYPE=2,'SEZ supplies without payment',iif(SEZTYPE=3,'Deemed Exp',iif(SEZTYPE=5,'Intra-State supplies attracting IGST','Regular'))))) as [Invoice Type],'' as [E-Commerce GSTIN],mrsql4.taxwprcnt as [Rate], " & grstotal & " + " & Igstsql & " + " & Cgstsql & " + " & Sgstsql & " + " & Cesssql & " AS [Total Value] , " & grstotal & " as [Taxable Value], " & Igstsql & " as [Integrated Tax Amount], " & Cgstsql & " as [Central Tax Amount], " & Sgstsql & " as [State/UT Tax Amount], " & Cesssql & " as [Cess Amount] from( select * from (  Select distinct 'S' as doctype,Credit.creditno,Credit.seriesname,Credit.csno , Credit.creditdate, Credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, Credit.gross,product.pno1 as ProductCode, " & " product.pname as ProductName, " & " CreditDETAIL.taxtype ,Credit_taxac.prodpos,Creditdetail.productpos,product.gstProdCategory, Creditdetail.batchno, " & " Creditdetail.quantity," & afield & "," & cgstSel & "," & sgstSel & "," & igstSel & "," & cessSel & " from (((( Credit left join Credit_TaxAc on Credit.creditno=Credit_TaxAc.invno )left join party on Credit.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN CreditDETAIL ON (Credit_TAXaC.INVNO=CreditDETAIL.creditno AND Credit_TAXaC.PNO1=CreditDETAIL.PNO1 AND Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO and iif(Credit_taxac.prodpos is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos is null,0,Creditdetail.productpos)))  left join product on Creditdetail.pno1=product.pno1" & " where Credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  " & " group by Credit.creditno,Credit.seriesname,Credit.csno , Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, Credit.gross,product.pno1, " & " Product.pname ,CreditDETAIL.taxtype ,Credit_taxac.prodpos,Creditdetail.productpos,product.gstProdCategory, Creditdetail.batchno, " & " Creditdetail.quantity , " & " Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.prodtax, Creditdetail.discount" & ") where  (gstProdCategory=1 or gstProdCategory=0 or gstProdCategory is null ) AND quantity > 0   " & " ) as mrsql3 " & " left join (select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt from (" & " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2),taxplan.percent,0) as txpercnt " & " ,party.pname as tx, " & " taxplanstructure.GSTTYPE from ( " & " taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)" & " group by taxname) as mrsql4 on mrsql3.taxtype=mrsql4.taxname group by bstno , " & " PartyName,creditdate,creditno, STATECODE,SEZTYPE, " & " StateName, gross,mrsql4.taxwprcnt,seriesname,csno order by creditdate,seriesname,csno,mrsql4.taxwprcnt"
 
         ElseIf invType = "DEBIT" Or invType = "DEBIT NOTE" Then
 
             ' Same as the credit query on the Debit tables, except that lponamt is read through
             ' val(... & ''), so a null LessPerOnAmt counts as 0.
-            asSql = "Select bstno as [GSTIN/UIN of Recipient] ,PartyName as [Receiver Name],creditno as [Invoice Number],Format(creditdate,'dd-MMM-yy') as [Invoice date], gross as [Invoice Value],STATECODE & ' - ' & StateName as [Place Of Supply],'N' as [Reverse Charge],iif(val(FIRST(lponamt) & '')>0,(100-val(FIRST(lponamt) & '')),'') as [Applicable % of Tax Rate],iif(SEZTYPE=0 or SEZTYPE=4 or SEZTYPE is NULL,'Regular',iif(SEZTYPE=1,'SEZ supplies with payment',iif(SEZTYPE=2,'SEZ supplies without payment',iif(SEZTYPE=3,'Deemed Exp',iif(SEZTYPE=5,'Intra-State supplies attracting IGST','Regular'))))) as [Invoice Type],'' as [E-Commerce GSTIN],mrsql4.taxwprcnt as [Rate], " & grstotal & " + " & StrFld & " + " & sCmnSql1 & " + " & sCmnSql2 & " + " & sCmnSql3 & " AS [Total Value] , " & grstotal & " as [Taxable Value], " & StrFld & " as [Integrated Tax Amount], " & sCmnSql1 & " as [Central Tax Amount], " & sCmnSql2 & " as [State/UT Tax Amount], " & sCmnSql3 & " as [Cess Amount] from( select * from (  Select distinct 'S' as doctype,Debit.creditno,Debit.seriesname,Debit.csno , Debit.creditdate, Debit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, Debit.gross,product.pno1 as ProductCode, " & " product.pname as ProductName, " & " DebitDETAIL.taxtype ,Debit_taxac.prodpos,Debitdetail.productpos,product.gstProdCategory, Debitdetail.batchno, " & " Debitdetail.quantity," & afield & "," & ssel & "," & cssel & "," & bcode & "," & gstin & " from (((( Debit left join Debit_TaxAc on Debit.creditno=Debit_TaxAc.invno )left join party on Debit.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN DebitDETAIL ON (Debit_TAXaC.INVNO=DebitDETAIL.creditno AND Debit_TAXaC.PNO1=DebitDETAIL.PNO1 AND Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO and iif(Debit_taxac.prodpos is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos is null,0,Debitdetail.productpos)))  left join product on Debitdetail.pno1=product.pno1" & " where Debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  " & " group by Debit.creditno,Debit.seriesname,Debit.csno , Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, Debit.gross,product.pno1, " & " Product.pname ,DebitDETAIL.taxtype ,Debit_taxac.prodpos,Debitdetail.productpos,product.gstProdCategory, Debitdetail.batchno, " & " Debitdetail.quantity , " & " Debitdetail.quantityfree , Debitdetail.taxamount , Debitdetail.discount" & ") where  (gstProdCategory=1 or gstProdCategory=0 or gstProdCategory is null ) AND quantity > 0   " & " ) as mrsql3 " & " left join (select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt from (" & " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2),taxplan.percent,0) as txpercnt " & " ,party.pname as tx, " & " taxplanstructure.GSTTYPE from ( " & " taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)" & " group by taxname) as mrsql4 on mrsql3.taxtype=mrsql4.taxname group by bstno , " & " PartyName,creditdate,creditno, STATECODE,SEZTYPE, " & " StateName, gross,mrsql4.taxwprcnt,seriesname,csno order by creditdate,seriesname,csno,mrsql4.taxwprcnt"
+            asSql = "Select bstno as [GSTIN/UIN of Recipient] ,PartyName as [Receiver Name],creditno as [Invoice Number],Format(creditdate,'dd-MMM-yy') as [Invoice date], gross as [Invoice Value],STATECODE & ' - ' & StateName as [Place Of Supply],'N' as [Reverse Charge],iif(val(FIRST(lponamt) & '')>0,(100-val(FIRST(lponamt) & '')),'') as [Applicable % of Tax Rate],iif(SEZTYPE=0 or SEZTYPE=4 or SEZTYPE is NULL,'Regular',iif(SEZTYPE=1,'SEZ supplies with payment',iif(SEZTYPE=2,'SEZ supplies without payment',iif(SEZTYPE=3,'Deemed Exp',iif(SEZTYPE=5,'Intra-State supplies attracting IGST','Regular'))))) as [Invoice Type],'' as [E-Commerce GSTIN],mrsql4.taxwprcnt as [Rate], " & grstotal & " + " & Igstsql & " + " & Cgstsql & " + " & Sgstsql & " + " & Cesssql & " AS [Total Value] , " & grstotal & " as [Taxable Value], " & Igstsql & " as [Integrated Tax Amount], " & Cgstsql & " as [Central Tax Amount], " & Sgstsql & " as [State/UT Tax Amount], " & Cesssql & " as [Cess Amount] from( select * from (  Select distinct 'S' as doctype,Debit.creditno,Debit.seriesname,Debit.csno , Debit.creditdate, Debit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, Debit.gross,product.pno1 as ProductCode, " & " product.pname as ProductName, " & " DebitDETAIL.taxtype ,Debit_taxac.prodpos,Debitdetail.productpos,product.gstProdCategory, Debitdetail.batchno, " & " Debitdetail.quantity," & afield & "," & cgstSel & "," & sgstSel & "," & igstSel & "," & cessSel & " from (((( Debit left join Debit_TaxAc on Debit.creditno=Debit_TaxAc.invno )left join party on Debit.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN DebitDETAIL ON (Debit_TAXaC.INVNO=DebitDETAIL.creditno AND Debit_TAXaC.PNO1=DebitDETAIL.PNO1 AND Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO and iif(Debit_taxac.prodpos is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos is null,0,Debitdetail.productpos)))  left join product on Debitdetail.pno1=product.pno1" & " where Debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  " & " group by Debit.creditno,Debit.seriesname,Debit.csno , Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & " StateMaster.StateName, Debit.gross,product.pno1, " & " Product.pname ,DebitDETAIL.taxtype ,Debit_taxac.prodpos,Debitdetail.productpos,product.gstProdCategory, Debitdetail.batchno, " & " Debitdetail.quantity , " & " Debitdetail.quantityfree , Debitdetail.taxamount , Debitdetail.discount" & ") where  (gstProdCategory=1 or gstProdCategory=0 or gstProdCategory is null ) AND quantity > 0   " & " ) as mrsql3 " & " left join (select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt from (" & " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2),taxplan.percent,0) as txpercnt " & " ,party.pname as tx, " & " taxplanstructure.GSTTYPE from ( " & " taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)" & " group by taxname) as mrsql4 on mrsql3.taxtype=mrsql4.taxname group by bstno , " & " PartyName,creditdate,creditno, STATECODE,SEZTYPE, " & " StateName, gross,mrsql4.taxwprcnt,seriesname,csno order by creditdate,seriesname,csno,mrsql4.taxwprcnt"
 
         End If
 
