@@ -80,48 +80,48 @@ Public Module mdlCommon
         End With
         Dim arfilcol As New ArrayList()
         If SheetName = "Profile" And oldnew = False Then
-            Dim gstnum As Object = 0
-            Dim gstt4 As Object = "", gstpr As Object = "", docnum As Object = "", doctyp As Object = "", suptyp As Object = "", tran As Object = "", trn As Object = "", distn As Object = "", gtrn As Object = "", dcso As Object = ""
+            Dim companyStateCode As Object = 0
+            Dim companyName As Object = "", companyAddress1 As Object = "", companyAddress2 As Object = "", companyCity As Object = "", companyPincode As Object = "", companyState As Object = "", companyPhone As Object = "", companyEmail As Object = "", companyGstin As Object = ""
             If Not IsDBNull(dtComp.Rows(0)("bstno")) Then
-                dcso = dtComp.Rows(0)("bstno")
+                companyGstin = dtComp.Rows(0)("bstno")
             End If
             If Not IsDBNull(dtComp.Rows(0)("STCODE")) Then
-                gstnum = dtComp.Rows(0)("STCODE")
+                companyStateCode = dtComp.Rows(0)("STCODE")
             End If
             If Not IsDBNull(dtComp.Rows(0)("name")) Then
-                gstt4 = dtComp.Rows(0)("name")
+                companyName = dtComp.Rows(0)("name")
             End If
             If Not IsDBNull(dtComp.Rows(0)("address1")) Then
-                gstpr = dtComp.Rows(0)("address1")
+                companyAddress1 = dtComp.Rows(0)("address1")
             End If
             If Not IsDBNull(dtComp.Rows(0)("address2")) Then
-                docnum = dtComp.Rows(0)("address2")
+                companyAddress2 = dtComp.Rows(0)("address2")
             End If
             If Not IsDBNull(dtComp.Rows(0)("city")) Then
-                doctyp = dtComp.Rows(0)("city")
+                companyCity = dtComp.Rows(0)("city")
             End If
             If Not IsDBNull(dtComp.Rows(0)("pincode")) Then
-                suptyp = dtComp.Rows(0)("pincode")
+                companyPincode = dtComp.Rows(0)("pincode")
             End If
             If Not IsDBNull(dtComp.Rows(0)("StateName")) Then
-                tran = dtComp.Rows(0)("StateName")
+                companyState = dtComp.Rows(0)("StateName")
             End If
             If Not IsDBNull(dtComp.Rows(0)("Phone1")) Then
-                trn = dtComp.Rows(0)("Phone1")
+                companyPhone = dtComp.Rows(0)("Phone1")
             End If
             If Not IsDBNull(dtComp.Rows(0)("Email")) Then
-                distn = dtComp.Rows(0)("Email")
+                companyEmail = dtComp.Rows(0)("Email")
             End If
-            objWorkSheet.txtGstin.text = dcso
-            objWorkSheet.txtAdd1.text = gstpr
-            objWorkSheet.ddState.text = tran
-            objWorkSheet.TxtEmail.text = distn
-            objWorkSheet.txtLegal.text = gstt4
-            objWorkSheet.txtAdd2.text = docnum
-            objWorkSheet.txtPin.text = suptyp
+            objWorkSheet.txtGstin.text = companyGstin
+            objWorkSheet.txtAdd1.text = companyAddress1
+            objWorkSheet.ddState.text = companyState
+            objWorkSheet.TxtEmail.text = companyEmail
+            objWorkSheet.txtLegal.text = companyName
+            objWorkSheet.txtAdd2.text = companyAddress2
+            objWorkSheet.txtPin.text = companyPincode
             objWorkSheet.txtTrade.text = ""
-            objWorkSheet.txtLoc.text = doctyp
-            objWorkSheet.txtPhone.text = trn
+            objWorkSheet.txtLoc.text = companyCity
+            objWorkSheet.txtPhone.text = companyPhone
             objWorkSheet.combobox1.value = "No"
             objWorkSheet.combobox2.value = "No"
             objWorkSheet.combobox3.value = "No"
@@ -390,14 +390,13 @@ Public Module mdlCommon
         End If
     End Function
     Public Function MRV_EInvoicesearchstr(ByVal ustr As String)
-        Dim index As Integer = 0
-        Dim TheInv As String = "PIECES"
-        Dim o() As String = {"BAGS", "BALE", "BUNDLES", "BUCKLES", "BILLION OF UNITS", "BOX", "BOTTLES", "BUNCHES", "CANS", "CUBIC METERS", "CUBIC CENTIMETERS", "CENTIMETERS", "CARTONS", "DOZENS", "DRUMS", "GREAT GROSS", "GRAMMES", "GROSS", "GROSS YARDS", "KILOGRAMS", "KILOLITRE", "KILOMETRE", "MILILITRE", "METERS", "METRIC TON", "NUMBERS", "PACKS", "PIECES", "PAIRS", "QUINTAL", "ROLLS", "SETS", "SQUARE FEET", "SQUARE METERS", "SQUARE YARDS", "TABLETS", "TEN GROSS", "THOUSANDS", "TONNES", "TUBES", "US GALLONS", "UNITS", "YARDS", "OTHERS"}
-        TheInv = If(Array.Find(Of String)(o, Function(s As String) s = ustr), Array.Find(Of String)(o, Function(s As String) ustr <> "" AndAlso s.ToString.Contains(ustr)))
-        If TheInv = "" Then
+        Dim unitName As String = "PIECES"
+        Dim units() As String = {"BAGS", "BALE", "BUNDLES", "BUCKLES", "BILLION OF UNITS", "BOX", "BOTTLES", "BUNCHES", "CANS", "CUBIC METERS", "CUBIC CENTIMETERS", "CENTIMETERS", "CARTONS", "DOZENS", "DRUMS", "GREAT GROSS", "GRAMMES", "GROSS", "GROSS YARDS", "KILOGRAMS", "KILOLITRE", "KILOMETRE", "MILILITRE", "METERS", "METRIC TON", "NUMBERS", "PACKS", "PIECES", "PAIRS", "QUINTAL", "ROLLS", "SETS", "SQUARE FEET", "SQUARE METERS", "SQUARE YARDS", "TABLETS", "TEN GROSS", "THOUSANDS", "TONNES", "TUBES", "US GALLONS", "UNITS", "YARDS", "OTHERS"}
+        unitName = If(Array.Find(Of String)(units, Function(s As String) s = ustr), Array.Find(Of String)(units, Function(s As String) ustr <> "" AndAlso s.Contains(ustr)))
+        If unitName = "" Then
             Return "PIECES"
         Else
-            Return TheInv
+            Return unitName
         End If
     End Function
 
