@@ -48,15 +48,14 @@ Public Module CommonMod
         Dim checkCodePoint As Integer = 0
 
         If String.IsNullOrEmpty(GSTIN) Then Throw New Exception("GSTIN supplied for checkdigit calculation is null")
-        Dim cpChars = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ"
         Dim inputChars = GSTIN.ToUpper().ToCharArray()
-        Dim mod1 = cpChars.Length()
+        Dim mod1 = CHECKSUM_CHARS.Length()
         ' Weights run from the rightmost character as 2, 1, 2 and so on. A product of 36 or more
         ' folds into quotient plus remainder. For example, 'Z' (35) × 2 = 70 gives 1 + 34 = 35.
         For i As Integer = inputChars.Length() - 1 To 0 Step -1
             Dim codePoint As Integer = -1
-            For ii As Integer = 0 To cpChars.Length() - 1
-                If cpChars(ii) = inputChars(i) Then
+            For ii As Integer = 0 To CHECKSUM_CHARS.Length() - 1
+                If CHECKSUM_CHARS(ii) = inputChars(i) Then
                     codePoint = ii
                     Exit For
                 End If
@@ -70,7 +69,7 @@ Public Module CommonMod
         ' A sum of 70 gives 70 Mod 36 = 34, and 36 − 34 = 2, so the check is '2'. A multiple of 36
         ' gives '0'.
         checkCodePoint = (mod1 - (sum Mod mod1)) Mod mod1
-        Return cpChars.Chars(checkCodePoint)
+        Return CHECKSUM_CHARS.Chars(checkCodePoint)
 
     End Function
 End Module
