@@ -15,25 +15,25 @@ Module mdlGSTR
         Dim cDate1 As Date = Nothing, cDate2 As Date = Nothing
         Dim ConnPMS As New OleDb.OleDbConnection
         pmsOpenConnection(ConnPMS)
-        Dim tY As Boolean = False
-        Dim TYRR As Integer = 0
-        Dim LYRT As Integer = 0
-        Dim LYRR As Integer = 0
+        Dim tableFound As Boolean = False
+        Dim noSaleTaxAc As Integer = 0
+        Dim noToutTaxAc As Integer = 0
+        Dim noCreditTaxAc As Integer = 0
         Dim RemVTp As Integer = 0
-        tY = MR_PMSCheckTable("Sale_TaxAc", ConnPMS.ConnectionString.ToString, True)
-        If tY = False Then
-            TYRR = 1
+        tableFound = MR_PMSCheckTable("Sale_TaxAc", ConnPMS.ConnectionString.ToString, True)
+        If tableFound = False Then
+            noSaleTaxAc = 1
         End If
-        tY = MR_PMSCheckTable("Tout_TaxAc", ConnPMS.ConnectionString.ToString, True)
-        If tY = False Then
-            LYRT = 1
+        tableFound = MR_PMSCheckTable("Tout_TaxAc", ConnPMS.ConnectionString.ToString, True)
+        If tableFound = False Then
+            noToutTaxAc = 1
         End If
-        tY = MR_PMSCheckTable("Credit_TaxAc", ConnPMS.ConnectionString.ToString, True)
-        If tY = False Then
-            LYRR = 1
+        tableFound = MR_PMSCheckTable("Credit_TaxAc", ConnPMS.ConnectionString.ToString, True)
+        If tableFound = False Then
+            noCreditTaxAc = 1
         End If
         ' RemVTp becomes 1 only when none of the three tax tables exist.
-        If TYRR = 1 And LYRT = 1 And LYRR = 1 Then
+        If noSaleTaxAc = 1 And noToutTaxAc = 1 And noCreditTaxAc = 1 Then
             RemVTp = 1
         End If
         Dim chkPopUp As Boolean = False
