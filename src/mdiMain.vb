@@ -5,11 +5,6 @@ Public Class mdiMain
     ''' </summary>
     Private Sub mdiMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         VerifyGSTNo("")
-        Dim ll As clsMain
-        Dim ff As frmGSTNew
-        Dim Value As Date
-        Dim Name As Boolean
-        Dim AgeName As Boolean
     End Sub
 
     ''' <summary>

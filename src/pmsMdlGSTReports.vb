@@ -40,7 +40,6 @@ Partial Module pmsMdlGSTReports
     ''' failing statement raises its error to the caller.
     ''' </summary>
     Public Function MRV_FormBEInvoiceSystem_20042021(frm1 As Object, dg As DataGridView, lbl As Label, ByVal FromDate As Date, ByVal ToDate As Date, Optional ByVal defval As Integer = 1, Optional ByVal prjname As String = "PMS", Optional ByVal invType As String = "Sale")
-        Dim dlg As New DialogResult
         ' gsthsn is shared at module level, so tables from an earlier run are removed first.
         gsthsn.Tables.Clear()
         If Not IO.Directory.Exists(Application.StartupPath & "\OPERATION\GSTUPDATE") Then
@@ -144,7 +143,6 @@ Partial Module pmsMdlGSTReports
                       Space(3) & Tslist & vbNewLine & Space(3) & "'Before Discount' is used in all These Taxplans." & vbNewLine &
                       Space(3) & "Which Is Not Valid In E-Invoicing System."
             returnData = taxnamelist
-            Dim sbb As Boolean = True
             cn.Close()
             Exit Function
         End If
@@ -163,7 +161,6 @@ Partial Module pmsMdlGSTReports
             If dg.RowCount > 1 Then
                 frm1.SplitContainer1.Panel2.Visible = False
                 frm1.SplitContainer1.Panel1.Dock = DockStyle.Fill
-                Dim sbb As Boolean = True
                 returnData = "Exception Found In Data!! " & vbNewLine & " Please Resolve That and Try again" : cn.Close() : Return 0
             End If
         End If
@@ -173,11 +170,7 @@ Partial Module pmsMdlGSTReports
         ' e-invoicing steps below never write into the visible exception grid. dg is ByVal, so the
         ' caller's grid reference stays unchanged.
         If defval = 2 Then
-            Dim nonedg As New DataGridView
-            dg = Nothing
-            nonedg = New DataGridView
             dg = New DataGridView
-            dg = nonedg
         End If
         MRV_EINVOICING_MAIN(dg, prjname, vchno, tmptable1, 1, vchncenfields, vQtyfild, vnetfields, bCount, CID, celno, cMobno, cEmail, vmindclm, False, "PMS")
         MRV_EINVOICINGITEMS_MAIN(dg, prjname, vchno, tmptable1, 1, vchncenfields, vQtyfild, vnetfields, bCount, CID, celno, cMobno, cEmail, vmindclm, False, "PMS")
@@ -195,7 +188,6 @@ Partial Module pmsMdlGSTReports
         cn.Close()
         StQry = Nothing : vstrdp = Nothing : vColWidth = Nothing : vcolnum = Nothing : prjname = Nothing : bCount = False
         vchncenfields = False : CID = False : celno = False : cMobno = False : cEmail = False
-        Dim lresgstupd As Boolean = False
         vQtyfild = False
         vplusclm = False : vcommfields = False : vmindclm = False : vnetfields = False : newFile = Nothing
         Return ""
