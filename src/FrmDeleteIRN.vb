@@ -34,17 +34,17 @@ Public Class FrmDeleteIRN
     Private Sub btnDeleteIRN_Click(sender As Object, e As EventArgs) Handles btnDeleteIRN.Click
 
 
-        Dim tmpcalLEinvDelete As New ReqPlCancelIRN
-        tmpcalLEinvDelete.Irn = LabelIrnNo.Text
-        tmpcalLEinvDelete.CnlRsn = TextBoxCancelRes.Text
-        tmpcalLEinvDelete.CnlRem = TextBoxCancelRem.Text
+        Dim cancelRequest As New ReqPlCancelIRN
+        cancelRequest.Irn = LabelIrnNo.Text
+        cancelRequest.CnlRsn = TextBoxCancelRes.Text
+        cancelRequest.CnlRem = TextBoxCancelRem.Text
 
-        Dim tmpJson As String = Newtonsoft.Json.JsonConvert.SerializeObject(tmpcalLEinvDelete)
+        Dim tmpJson As String = Newtonsoft.Json.JsonConvert.SerializeObject(cancelRequest)
 
-        Dim pmsGetEInvoiceData As New clsMain(clsMainM.RegistrationNo, pmsConnectionString, clsMainM.LoginOperator)
+        Dim pmsMain As New clsMain(clsMainM.RegistrationNo, pmsConnectionString, clsMainM.LoginOperator)
 
         ' Only a result of 1 counts as success.
-        If pmsGetEInvoiceData.fnDeleteIRN(tmpJson) = 1 Then
+        If pmsMain.fnDeleteIRN(tmpJson) = 1 Then
             MsgBox("Delete Success.")
         Else
             MessageBox.Show("User Name and Password is Incorrect. Please Check User Name and Password.", "Alart!", MessageBoxButtons.OK, MessageBoxIcon.Error)

@@ -23,8 +23,8 @@ Public Class frmLoginGstApi
     Private eWayProductionPassword As String = ""
     Private allowedUsersRead As Boolean = False
     Private Sub frmLoginGstApi_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim operatorlng As Integer = fnGetOperator()
-        If operatorlng <> 0 And operatorlng <> 1 Then
+        Dim operatorGroup As Integer = fnGetOperator()
+        If operatorGroup <> 0 And operatorGroup <> 1 Then
             Me.Close()
             Exit Sub
         End If
@@ -282,14 +282,14 @@ Public Class frmLoginGstApi
         DGUser.Columns(4).Visible = False
 
         Dim apiurlA As String = clsMainM.apiUrl + "/api/AllowUser/" + clsMainM.RegistrationNo
-        Dim lstCustumer As New List(Of Integer)
+        Dim allowedUserCodes As New List(Of Integer)
         Dim Result As String
         Try
             Result = Convert.ToString(APIRespoins(apiurlA, "GET", Nothing))
             If Result <> "" Then
                 Dim myDeserializedObjList As List(Of Integer) = JsonConvert.DeserializeObject(Of List(Of Integer))(Result)
                 If myDeserializedObjList IsNot Nothing Then
-                    lstCustumer = myDeserializedObjList
+                    allowedUserCodes = myDeserializedObjList
                     allowedUsersRead = True
                 End If
             End If
@@ -300,7 +300,7 @@ Public Class frmLoginGstApi
         DGUser.Columns(0).ReadOnly = False
 
         For Each row As DataGridViewRow In DGUser.Rows
-            If lstCustumer.Contains(CInt(row.Cells("sno").Value)) Then
+            If allowedUserCodes.Contains(CInt(row.Cells("sno").Value)) Then
                 row.Cells(0).Value = True
             End If
             If row.Cells("group").Value = 0 Or row.Cells("group").Value = 1 Then
